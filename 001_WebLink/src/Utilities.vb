@@ -904,10 +904,10 @@ Module Utilities
                 Else
                     thisSession("InvoiceReturnAddressPK") = Config_DR.Item("ReturnAddressPK")
 
-                    Dim thisAddress As Temp_Invoicing.ManagementCompany_Address
-                    Dim tempInvoicing As Temp_Invoicing
+                    Dim thisAddress As Utilities2.ManagementCompany_Address
+                    Dim tempInvoicing As Utilities2
                     thisAddress = Nothing
-                    tempInvoicing = New Temp_Invoicing
+                    tempInvoicing = New Utilities2
 
                     tempInvoicing.getManagementAddress(oDB_Connection, CStr(Config_DR.Item("ReturnAddressPK")), thisAddress)
                     thisSession("InvoiceReturnAddress") = thisAddress
