@@ -76,6 +76,13 @@ Public Class NetBilling
                                     ByRef newReqDuration As Double) As Integer
         If allPairedZones Is Nothing Then Return NEW_PAIR
 
+        ' The first slot whose active half for this key holds the start; both ends are inclusive.
+        For i As Integer = 0 To allPairedZones.Length - 1
+            With allPairedZones(i)
+                If .HI_pk = fpk AndAlso .HI_active AndAlso startDateTime >= .HI_startTime AndAlso startDateTime <= .HI_endTime Then Return i
+                If .LO_pk = fpk AndAlso .LO_active AndAlso startDateTime >= .LO_startTime AndAlso startDateTime <= .LO_endTime Then Return i
+            End With
+        Next
         Return NEW_PAIR
     End Function
     ''' <summary>
