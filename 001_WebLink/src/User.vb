@@ -26,6 +26,9 @@ Public Class User
         Me.User_PK = UserPK
         Firstname = first
         Lastname = last
+        Phone = sPhone
+        Email = sEmail
+        bIndirectUser = isIndirectUser
         If (isIndirectUser) Then
             Me.Login = UserPK.Substring(2)
             Password = UserPK.Substring(2)
