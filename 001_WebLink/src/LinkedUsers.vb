@@ -286,7 +286,7 @@ Public Class LinkedUsers
     ''' Removes the first link of userPK into TenantPK, using the alternate user key stored in that
     ''' record.
     ''' </summary>
-    Public Shared Function DeleteLink(ByVal LinkedUserList() As String, ByVal userPK As String, ByVal TenantPK As String) As Boolean
+    Public Shared Function DeleteLink(ByRef LinkedUserList() As String, ByVal userPK As String, ByVal TenantPK As String) As Boolean
         If (Not LinkedUserList Is Nothing) Then
             Dim Pieces() As String
 
