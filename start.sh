@@ -40,7 +40,7 @@ http {
 }
 CONF
 
-trap 'kill $(jobs -p) 2>/dev/null' EXIT
+trap 'kill $(jobs -p) 2>/dev/null' EXIT INT TERM
 fastcgi-mono-server4 /applications=/:"$web_root"/ /socket=tcp:127.0.0.1:"$fastcgi_port" >"$run_dir/fastcgi.log" 2>&1 &
 nginx -c "$run_dir/nginx.conf" -p "$run_dir" &
 echo "http://127.0.0.1:$port/PasswordReset.aspx"
