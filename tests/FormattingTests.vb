@@ -81,7 +81,7 @@ Public Class FormattingTests
     End Sub
 
     <Fact>
-    Public Sub PageHelpers_RedirectMoveAndCheckControls()
+    Public Sub PageHelpers_RedirectMoveAndFindControls()
         Assert.Equal("/Landing_page.aspx?sess=abc", Utilities.buildNeutralRedirectPath("/x", "Landing_page.aspx", "abc", False))
         Assert.Equal("/mLogin.aspx", Utilities.buildNeutralRedirectPath("/x", "mLogin.aspx", "", True))
         Assert.True(Utilities.isStandardInterface(False))
@@ -97,5 +97,16 @@ Public Class FormattingTests
         chk.Items.Add("b")
         chk.Items(1).Selected = True
         Assert.True(Utilities.atLeastOneSelected(chk))
+
+        ' A page as the host hands it a request posted back by btnGo. Mono's pages need the
+        ' application's paths, which the host sets, before they can be made.
+        AppDomain.CurrentDomain.SetData(".appVPath", "/")
+        AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
+        Dim page As New System.Web.UI.Page
+        Dim btn As New Button With {.ID = "btnGo"}
+        page.Controls.Add(btn)
+        Dim context As New System.Web.HttpContext(New System.Web.HttpRequest("", "http://localhost/p.aspx", "__EVENTTARGET=btnGo"), New System.Web.HttpResponse(New IO.StringWriter))
+        GetType(System.Web.UI.Page).GetMethod("SetContext", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(page, {context})
+        Assert.Same(btn, Utilities.GetPostBackControl(page))
     End Sub
 End Class

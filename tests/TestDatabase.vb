@@ -15,26 +15,26 @@ Public Class TestDatabase
         Environment.SetEnvironmentVariable("ZONEDIAL_DB", Path)
     End Sub
 
-    Public Function Exec(ByVal sql As String, ParamArray values() As Object) As Integer
+    Private Function Run(Of T)(ByVal sql As String, ByVal values() As Object, ByVal action As Func(Of SqliteCommand, T)) As T
         Using conn As New SqliteConnection("Data Source=" & Path & ";Version=3"), cmd As New SqliteCommand(sql, conn)
             conn.Open()
             For i As Integer = 0 To values.Length - 1
                 cmd.Parameters.Add(New SqliteParameter("@p" & i, values(i)))
             Next
-            Return cmd.ExecuteNonQuery()
+            Return action(cmd)
         End Using
     End Function
 
+    Public Function Exec(ByVal sql As String, ParamArray values() As Object) As Integer
+        Return Run(sql, values, Function(cmd) cmd.ExecuteNonQuery())
+    End Function
+
     Public Function Rows(ByVal sql As String, ParamArray values() As Object) As DataTable
-        Using conn As New SqliteConnection("Data Source=" & Path & ";Version=3"), cmd As New SqliteCommand(sql, conn)
-            conn.Open()
-            For i As Integer = 0 To values.Length - 1
-                cmd.Parameters.Add(New SqliteParameter("@p" & i, values(i)))
-            Next
-            Dim dt As New DataTable
-            dt.Load(cmd.ExecuteReader())
-            Return dt
-        End Using
+        Return Run(sql, values, Function(cmd)
+                                    Dim dt As New DataTable
+                                    dt.Load(cmd.ExecuteReader())
+                                    Return dt
+                                End Function)
     End Function
 
     Public Function Scalar(ByVal sql As String, ParamArray values() As Object) As Object
