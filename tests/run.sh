@@ -15,7 +15,6 @@ cp -r "$top/001_WebLink/src/"*.aspx "$top/001_WebLink/src/Web.config" "$top/001_
 cp "$top/001_WebLink/src/bin/"*.dll "$top/tests/Seed/bin/WebLink.Seed.dll" "$web/bin/"
 export WEB_ZONEDIAL_DB=$work/web.db CUSTOM_INVOICE_FILE=$work/custom_invoice.txt
 export TEST_WEB_URL=http://127.0.0.1:${TEST_PORT:-8181}/
-sqlite3 "$WEB_ZONEDIAL_DB" < "$top/002_ZoneDialDBlayer/src/ZoneDial.sql"
 WEB_ROOT=$web RUN_DIR=$work/run PORT=${TEST_PORT:-8181} FASTCGI_PORT=${TEST_FASTCGI_PORT:-9191} ZONEDIAL_DB=$WEB_ZONEDIAL_DB \
     bash "$top/start.sh" >"$work/host.log" 2>&1 &
 host=$!
