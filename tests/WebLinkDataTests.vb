@@ -96,6 +96,15 @@ Public Class WebLinkDataTests
         Dim sWeekly As String = ""
         card.getOccSchedDisplayString("S1", sWeekly)
         Assert.Contains("Monday", sWeekly)
+        ' A schedule whose occupied periods run past midnight, one of them over two days.
+        db.Exec("INSERT INTO tbl_Schedule VALUES ('S2', 'Nights')")
+        For Each iHour As Integer In {0, 22, 26, 116, 147}
+            db.Exec("INSERT INTO tbl_Schedule_Segments VALUES ('S2', @p0, 0, @p1)", iHour, _
+                    If(iHour = 22 Or iHour = 116, Utilities.OCC_STATE, Utilities.UNOCC_STATE))
+        Next
+        card.getOccSchedDisplayString("S2", sWeekly)
+        Assert.Contains("<li>12 Midnight to 2:00 AM (on) Tuesday</li>", sWeekly)
+        Assert.Contains("<li>12 Midnight to 3:00 AM (on) Sunday</li>", sWeekly)
         Assert.Equal("", New Print_User_Card_Header().showUserCard("NONE", sURL, sPhone, "web", "", False))
     End Sub
 

@@ -408,10 +408,10 @@ Public Class Print_User_Card_Header
                             If tempState = OCCUPIED_PK Then
                                 setEndTimes(iStartDay, 24)
 
-                                ' The following day gets an opening start at 0 only when the next
-                                ' row is on that day and after midnight.
-                                If iDay = iStartDay + 1 And dStartHour > 0 Then
-                                    setStartTimes(iStartDay + 1, 0)
+                                ' The row's own day gets an opening start at 0 when the row is
+                                ' after midnight.
+                                If dStartHour > 0 Then
+                                    setStartTimes(iDay, 0)
                                 End If
 
                                 'for partial schedules, this code will fill in days that are not Mon-Sun
@@ -432,10 +432,10 @@ Public Class Print_User_Card_Header
                             'the EndTimes are a bit more tricky. If a schedule is partial
                             'the endtime may have to be applied to the next occurring row
                             If tempState = OCCUPIED_PK Then
-                                ' An end is written here only when the change is on the same day
-                                ' as the previous row. A change on a later day writes no end here,
-                                ' because the previous day was already closed at 24 above.
-                                If iDay = iStartDay Then
+                                ' A change on a later day closes the period that was opened at 0
+                                ' on the row's day above, when the row is after midnight; the
+                                ' previous day was already closed at 24.
+                                If iDay = iStartDay Or dStartHour > 0 Then
                                     setEndTimes(iDay, dStartHour)
                                 Else
                                     Dim tmp As Integer = 1
