@@ -123,9 +123,10 @@ Public Class DatabaseLayerTests
 
         Dim sFirst As String = "", sLast As String = "", sEmail As String = "", sPhone As String = "", sLogin As String = "", sPassword As String = ""
         Dim bAdmin As Boolean
-        layer.getUserInfo("U1", "K2", sFirst, sLast, sEmail, sPhone, sLogin, sPassword, bAdmin)
+        Assert.True(layer.getUserInfo("U1", "K2", sFirst, sLast, sEmail, sPhone, sLogin, sPassword, bAdmin))
         Assert.Equal({"Alice", "Smith", "alice", "secret", ""}, {sFirst, sLast, sLogin, sPassword, sPhone})
         Assert.True(bAdmin)
+        Assert.False(layer.getUserInfo("U1", "NONE", sFirst, sLast, sEmail, sPhone, sLogin, sPassword, bAdmin))
 
         Assert.True(layer.DropTable("tmptbl_User_Info_K2"))
         Assert.False(layer.DropTable("tmptbl_User_Info_K2"))

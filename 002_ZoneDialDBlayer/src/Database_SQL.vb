@@ -256,6 +256,7 @@ Public Class Database_SQL
                 sFirst = getDBValue_String(thisTable2.Rows(0).Item("fFirstName"))
                 sLast = getDBValue_String(thisTable2.Rows(0).Item("fLastName"))
                 bAdmin = CType(thisTable2.Rows(0).Item("fAccountAdministrator"), Boolean)
+                getUserInfo = True
             End If
             thisConn.Close()
         Catch ex As Exception
