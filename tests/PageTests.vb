@@ -75,10 +75,14 @@ Public Class PageTests
         Assert.EndsWith("Show_Confirmation.aspx?sess=" & sSession, web.Location)
         Assert.Equal("INVOICE-TEXT", IO.File.ReadAllText(Environment.GetEnvironmentVariable("CUSTOM_INVOICE_FILE")))
 
+        ' Logout drops each of the session's temp tables.
+        db.Exec("CREATE TABLE tmptbl_A (x); CREATE TABLE tmptbl_B (x)")
+        web.Open("Seed.aspx?TempTableList=tmptbl_A&TempTableList=tmptbl_B")
         web.Open(sPage)
         web.Post(sPage, "btnLogout", "Logout")
         Assert.Equal("/mLogin.aspx", web.Location)
         Assert.Equal(0L, db.Scalar("SELECT COUNT(*) FROM tbl_WebSessions"))
+        Assert.Equal(0L, db.Scalar("SELECT COUNT(*) FROM sqlite_master WHERE name LIKE 'tmptbl_%'"))
     End Sub
 
     <Fact>

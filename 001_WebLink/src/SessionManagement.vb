@@ -63,22 +63,15 @@ Public Class SessionManagement
                 thisCommand.Connection = thisConn
                 thisCommand.ExecuteNonQuery()
 
-                ' Every listed temp table is dropped in a single DROP TABLE statement, with the
-                ' names joined by ", ".
+                ' Every listed temp table is dropped with a DROP TABLE statement of its own, since
+                ' Jet's DROP TABLE takes a single table.
                 If Not theSession("TempTableList") Is Nothing Then
-                    sqlstr = "DROP TABLE "
-                    Dim bFirst As Boolean = True
                     For Each ThisTempTable As String In theSession("TempTableList")
-                        If bFirst = True Then
-                            sqlstr = sqlstr & ThisTempTable
-                            bFirst = False
-                        Else
-                            sqlstr = sqlstr & ", " & ThisTempTable
-                        End If
+                        sqlstr = "DROP TABLE " & ThisTempTable
+                        Dim thistempcmd As New OleDbCommand(sqlstr)
+                        thistempcmd.Connection = thisConn
+                        thistempcmd.ExecuteNonQuery()
                     Next
-                    Dim thistempcmd As New OleDbCommand(sqlstr)
-                    thistempcmd.Connection = thisConn
-                    thistempcmd.ExecuteNonQuery()
                 End If
 
             End If

@@ -2,7 +2,8 @@
 ''' Test-only page, served beside the pages under test: it puts into the session the values that
 ''' the larger program's other pages would set. Each query-string pair becomes Session(key): "True"
 ''' and "False" as Booleans, whole numbers as Integers, keys ending in "Date" as dates, and each
-''' Holiday=key|date|description as one Utilities.HolidayInfo of ArrayHolidays.
+''' Holiday=key|date|description as one Utilities.HolidayInfo of ArrayHolidays, and the
+''' TempTableList values as its array of names.
 ''' </summary>
 Public Class Seed
     Inherits System.Web.UI.Page
@@ -22,6 +23,8 @@ Public Class Seed
                     aryHolidays.Add(thisHoliday)
                 Next
                 Session("ArrayHolidays") = aryHolidays.ToArray
+            ElseIf sKey = "TempTableList" Then
+                Session(sKey) = Request.QueryString.GetValues(sKey)
             ElseIf sValue = "True" Or sValue = "False" Then
                 Session(sKey) = Boolean.Parse(sValue)
             ElseIf Integer.TryParse(sValue, iValue) Then
