@@ -38,6 +38,27 @@ Public Class NetBillingTests
     End Sub
 
     <Fact>
+    Public Sub Add_StoresTheRestOfARequestAndLeavesAMovedSlotAlone()
+        ' A high request running past its slot keeps its rest, 02:00-03:30, in a slot of its own.
+        Dim one As Date = ten.Date.AddHours(1)
+        NetBilling.Add("H7", "L7", True, one, 1, 3, 7, 3)
+        NetBilling.Add("H7", "L7", True, one.AddMinutes(30), 2, 3, 7, 3)
+        Dim rest As NetBilling.NetBillRequest = NetBilling.getRequest(1)
+        Assert.True(rest.HI_active)
+        Assert.Equal({"H7", one.AddHours(1), one.AddHours(2.5), 1.5}, New Object() {rest.HI_pk, rest.HI_startTime, rest.HI_endTime, rest.Duration})
+
+        ' A high request splits the 09:00-13:00 low slot; the later 15:00-17:00 slot moves along.
+        NetBilling.Initialize("T1")
+        Dim nine As Date = ten.AddHours(-1)
+        NetBilling.Add("H6", "L6", False, nine, 4, 3, 6, 2)
+        NetBilling.Add("H6", "L6", False, nine.AddHours(6), 2, 3, 6, 2)
+        NetBilling.Add("H6", "L6", True, ten, 2, 3, 6, 2)
+        Dim moved As NetBilling.NetBillRequest = NetBilling.getRequest(2)
+        Assert.Equal(New Object() {nine.AddHours(6), 2.0}, {moved.LO_startTime, moved.Duration})
+        Assert.Equal(nine.AddHours(3), NetBilling.getRequest(1).LO_startTime)
+    End Sub
+
+    <Fact>
     Public Sub SetDuration_IsTheOverlapOfTheTwoHalves()
         Dim pair As New NetBilling.NetBillRequest With {.HI_startTime = ten, .HI_endTime = ten.AddHours(4), _
                                                         .LO_startTime = ten.AddHours(2), .LO_endTime = ten.AddHours(6)}

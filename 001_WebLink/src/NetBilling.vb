@@ -238,9 +238,10 @@ Public Class NetBilling
 
                 If isHighZone Then
                     ' test 9/2 - solved issue caused by clash. redundant code
-                    If requestIndex <> -1 Then
+                    If newSlot.HI_active Or newSlot.LO_active Then
                         ' A split produced newSlot; it is placed by InsertSlot instead of filling
-                        ' this slot's fields.
+                        ' this slot's fields. A remainder with no newSlot fills this slot as a
+                        ' new request.
                         InsertSlot(requestIndex, Add, newSlot)
                     Else
 
@@ -262,7 +263,7 @@ Public Class NetBilling
                     End If
                 Else
                     ' test 9/2 - solved issue caused by clash. redundant code
-                    If requestIndex <> -1 Then
+                    If newSlot.HI_active Or newSlot.LO_active Then
                         InsertSlot(requestIndex, Add, newSlot)
                     Else
                         .LO_active = True
@@ -284,8 +285,11 @@ Public Class NetBilling
                     End If
                 End If
 
-                .Duration = _duration
-                .OverlapExists = False
+                ' A slot that InsertSlot placed or moved keeps its own Duration.
+                If Not (newSlot.HI_active Or newSlot.LO_active) Then
+                    .Duration = _duration
+                    .OverlapExists = False
+                End If
 
             End With
         End If
