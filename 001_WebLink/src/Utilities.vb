@@ -1228,7 +1228,7 @@ Module Utilities
         ' Duration makes the result independent of the order of tStart and tEnd.
         Dim tsAbsDuration As TimeSpan = tsDuration.Duration
 
-        formattedDuration = String.Format("{0}{1}", String.Format("{0:0} hour{1}, ", (IIf(tsAbsDuration.TotalHours > 0, tsAbsDuration.TotalHours, String.Empty)), (IIf(tsAbsDuration.TotalHours = 1, String.Empty, "s"))), String.Format("{0:0} minute{1}, ", (IIf(tsAbsDuration.Minutes > 0, tsAbsDuration.Minutes, String.Empty)), (IIf(tsAbsDuration.Minutes = 1, String.Empty, "s"))))
+        formattedDuration = String.Format("{0}{1}", (IIf(Int(tsAbsDuration.TotalHours) > 0, String.Format("{0:0} hour{1}, ", Int(tsAbsDuration.TotalHours), (IIf(Int(tsAbsDuration.TotalHours) = 1, String.Empty, "s"))), String.Empty)), (IIf(tsAbsDuration.Minutes > 0, String.Format("{0:0} minute{1}, ", tsAbsDuration.Minutes, (IIf(tsAbsDuration.Minutes = 1, String.Empty, "s"))), String.Empty)))
 
         If formattedDuration.EndsWith(", ") Then formattedDuration = formattedDuration.Substring(0, formattedDuration.Length - 2)
         If String.IsNullOrEmpty(formattedDuration) Then formattedDuration = "0 seconds"
