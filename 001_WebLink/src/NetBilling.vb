@@ -203,6 +203,9 @@ Public Class NetBilling
 
 
 
+        ' A split hands back newSlot with one of its halves active.
+        Dim splitMadeNewSlot As Boolean = newSlot.HI_active Or newSlot.LO_active
+
         Dim NetBillRequest_new As NetBillRequest
         ' No existing slot took the request, so an empty slot is appended at the end.
         If Add = -1 Then
@@ -238,7 +241,7 @@ Public Class NetBilling
 
                 If isHighZone Then
                     ' test 9/2 - solved issue caused by clash. redundant code
-                    If newSlot.HI_active Or newSlot.LO_active Then
+                    If splitMadeNewSlot Then
                         ' A split produced newSlot; it is placed by InsertSlot instead of filling
                         ' this slot's fields. A remainder with no newSlot fills this slot as a
                         ' new request.
@@ -263,7 +266,7 @@ Public Class NetBilling
                     End If
                 Else
                     ' test 9/2 - solved issue caused by clash. redundant code
-                    If newSlot.HI_active Or newSlot.LO_active Then
+                    If splitMadeNewSlot Then
                         InsertSlot(requestIndex, Add, newSlot)
                     Else
                         .LO_active = True
@@ -286,7 +289,7 @@ Public Class NetBilling
                 End If
 
                 ' A slot that InsertSlot placed or moved keeps its own Duration.
-                If Not (newSlot.HI_active Or newSlot.LO_active) Then
+                If Not splitMadeNewSlot Then
                     .Duration = _duration
                     .OverlapExists = False
                 End If
