@@ -17,7 +17,7 @@ Public Class FormattingTests
         Assert.Equal("", Utilities.buildStateCountryEntry("", "USA"))
         Assert.Equal("(555) 123-4567", Utilities.getPhoneFormat("1-555-123-4567"))
         Assert.Equal("(   ) 123-4567", Utilities.getPhoneFormat("1234567"))
-        Assert.Equal("12 Main St<br> Suite 4", helper.makeAddressLines("12 Main St, Suite 4"))
+        Assert.Equal("12 Main St<br>Suite 4", helper.makeAddressLines("12 Main St, Suite 4"))
         Assert.Equal("0.12", helper.formatSignificantDigits(0.125, 2))
     End Sub
 

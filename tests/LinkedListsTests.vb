@@ -90,6 +90,7 @@ Public Class LinkedListsTests
         Assert.True(NetBillingZones.Initialize(reloaded))
         Assert.Equal("Z2|#7 Office|Z1|#3 Lobby", Assert.Single(reloaded))
 
+        Assert.False(NetBillingZones.Delete(reloaded, 1))
         Assert.True(NetBillingZones.Delete(reloaded, 0))
         Assert.Null(reloaded)
         Assert.Equal(0L, db.Scalar("SELECT COUNT(*) FROM rel_Zone_NetBilling"))

@@ -55,7 +55,17 @@ Public Class NetBillingTests
         NetBilling.Add("H6", "L6", True, ten, 2, 3, 6, 2)
         Dim moved As NetBilling.NetBillRequest = NetBilling.getRequest(2)
         Assert.Equal(New Object() {nine.AddHours(6), 2.0}, {moved.LO_startTime, moved.Duration})
-        Assert.Equal(nine.AddHours(3), NetBilling.getRequest(1).LO_startTime)
+        Dim inserted As NetBilling.NetBillRequest = NetBilling.getRequest(1)
+        Assert.Equal(New Object() {nine.AddHours(3), 3.0, 6, 2}, {inserted.LO_startTime, inserted.LowRate, inserted.l_ZoneNumber, inserted.h_ZoneNumber})
+
+        ' A low request ending inside the 10:00-14:00 high period leaves its high tail, 11:00-14:00,
+        ' though another low slot, 10:30-11:30, holds the request's end.
+        NetBilling.Initialize("T1")
+        NetBilling.Add("H9", "L5", False, ten.AddMinutes(30), 1, 4, 5, 9)
+        NetBilling.Add("H5", "L5", True, ten, 4, 4, 5, 9)
+        NetBilling.Add("H5", "L5", False, nine, 2, 4, 5, 9)
+        Dim tail As NetBilling.NetBillRequest = NetBilling.getRequest(2)
+        Assert.Equal(New Object() {True, "H5", ten.AddHours(1), ten.AddHours(4)}, {tail.HI_active, tail.HI_pk, tail.HI_startTime, tail.HI_endTime})
     End Sub
 
     <Fact>

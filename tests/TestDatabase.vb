@@ -51,6 +51,17 @@ Public Class TestDatabase
         Return "1899-12-30 " & d.ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
     End Function
 
+    ''' <summary>Runs the action on this thread under a day-first culture, en-GB.</summary>
+    Public Shared Sub DayFirst(ByVal action As Action)
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Try
+            action()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
     ''' <summary>An open connection of the type that the given part's own code takes.</summary>
     Public Shared Function OpenConnection(ByVal typeInPart As Type) As Object
         Dim conn As Object = Activator.CreateInstance(typeInPart.Assembly.GetType("System.Data.OleDb.OleDbConnection"))

@@ -27,8 +27,14 @@ Public Class WebLinkDataTests
         ' A new login ends the user's earlier session.
         Dim sSecond As String = Login("alice", "secret", sUserPK, bSupervisor)
         Assert.Equal(sSecond, db.Scalar("SELECT fPK FROM tbl_WebSessions"))
+        ' Jet reads the session's date literals month first, whatever the server's culture.
+        TestDatabase.DayFirst(Sub() sSession = Login("alice", "secret", sUserPK, bSupervisor))
+        Assert.Equal(Date.Today, CDate(db.Scalar("SELECT fCreatedDate FROM tbl_WebSessions WHERE fPK = @p0", sSession)))
 
         Assert.Equal("", Login("alice", "", sUserPK, bSupervisor))
+        ' A failure inside the login, here a missing full name, is no session either.
+        db.Exec("UPDATE tbl_User SET fFullName = NULL")
+        Assert.Equal("", Login("alice", "secret", sUserPK, bSupervisor))
         db.Exec("UPDATE tbl_User SET fDeleted = -1")
         Assert.Equal("", Login("alice", "secret", sUserPK, bSupervisor))
     End Sub
@@ -106,6 +112,17 @@ Public Class WebLinkDataTests
         Assert.Contains("<li>12 Midnight to 2:00 AM (on) Tuesday</li>", sWeekly)
         Assert.Contains("<li>12 Midnight to 3:00 AM (on) Sunday</li>", sWeekly)
         Assert.Equal("", New Print_User_Card_Header().showUserCard("NONE", sURL, sPhone, "web", "", False))
+
+        ' With no configured address, a page at the site root gives the site's own.
+        db.Exec("UPDATE tbl_Configuration SET fWebURL = NULL")
+        HttpContext.Current = New HttpContext(New HttpRequest("", "http://127.0.0.1:8181/Card.aspx", ""), New HttpResponse(Nothing))
+        Try
+            sURL = ""
+            card.showUserCard("U1", sURL, sPhone, "web", "", True)
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+        Assert.Equal("http://127.0.0.1:8181/", sURL)
     End Sub
 
     <Fact>
@@ -189,7 +206,7 @@ Public Class WebLinkDataTests
         Assert.Equal({7L, "Z2"}, {lNumber, sPK})
         Assert.Equal("", Utilities.getZoneData(conn, "Z9", lNumber, sName, sPK, True))
 
-        Assert.True(Utilities.isHoliday(conn, #12/25/2026#))
+        TestDatabase.DayFirst(Sub() Assert.True(Utilities.isHoliday(conn, #12/25/2026#)))
         Assert.False(Utilities.isHoliday(conn, #12/26/2026#))
         Assert.False(Utilities.TenantIsSupervisor(conn, "T1"))
         db.Exec("UPDATE tbl_Tenant SET fSupervisorTenant = -1 WHERE fPK = 'T1'")

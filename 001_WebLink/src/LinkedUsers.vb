@@ -122,6 +122,8 @@ Public Class LinkedUsers
         Dim i As Short = 0
         ' Until this is set, Finally undoes the steps that i says were completed.
         Dim doCommit As Boolean = False
+        ' A connection of this call's own: one shared by concurrent requests would be closed under them.
+        Dim formDB_Connection As New OleDbConnection
 
         Try
 
@@ -249,7 +251,8 @@ Public Class LinkedUsers
                 End Try
 
                 Try
-                    If (i > 1) Then
+                    ' Zone rows may exist from step 1 on, if a later zone insert failed.
+                    If (i > 0) Then
                         'Table "rel_Users_to_Zones"
                         SQLQuery = "DELETE FROM rel_Users_to_Zones WHERE rUser = ?"
                         Dim myCommand As New OleDbCommand(SQLQuery)
@@ -359,6 +362,7 @@ Public Class LinkedUsers
     ''' </summary>
     Public Shared Function Delete(ByRef LinkedUserList() As String, ByVal user1pk As String, ByVal user2pk As String) As Boolean
         Dim SQLQuery As String
+        Dim formDB_Connection As New OleDbConnection
 
         Try
 
@@ -366,11 +370,7 @@ Public Class LinkedUsers
             Dim index As Integer = Find(LinkedUserList, user1pk, user2pk)
 
             If (index > -1) Then
-                'Push down everything after
                 Dim last As Integer = LinkedUserList.Length - 2
-                For i As Integer = index To last
-                    LinkedUserList(i) = LinkedUserList(i + 1)
-                Next
 
                 'Mark as deleted in DB
                 '----------------------------------------------------------
@@ -383,6 +383,10 @@ Public Class LinkedUsers
                 myCommand.Connection = formDB_Connection
                 myCommand.ExecuteNonQuery()
 
+                'Push down everything after, once the database has the deletion
+                For i As Integer = index To last
+                    LinkedUserList(i) = LinkedUserList(i + 1)
+                Next
 
                 ' A one-element list becomes Nothing, because ReDim Preserve to bound -1 is
                 ' avoided.

@@ -203,8 +203,12 @@ Public Class NetBilling
 
 
 
-        ' A split hands back newSlot with one of its halves active.
+        ' A split hands back newSlot with one of its halves active. It takes the request's rate and
+        ' zone numbers, as the slot at Add does.
         Dim splitMadeNewSlot As Boolean = newSlot.HI_active Or newSlot.LO_active
+        newSlot.LowRate = thisrate
+        newSlot.l_ZoneNumber = lowZoneNumber
+        newSlot.h_ZoneNumber = highZoneNumber
 
         Dim NetBillRequest_new As NetBillRequest
         ' No existing slot took the request, so an empty slot is appended at the end.
@@ -564,7 +568,8 @@ Public Class NetBilling
                                             newSlot.HI_startTime = ReqEndTime
                                             newSlot.HI_endTime = .HI_endTime
                                             .HI_endTime = ReqEndTime   ' because of current situation
-                                            KeepLooking = True
+                                            ' The request is used up, so Add stops and places newSlot.
+                                            KeepLooking = False
                                             Return NEW_PAIR
                                         Else
                                             ' overlap zone exists, which is the tail end of LO slot

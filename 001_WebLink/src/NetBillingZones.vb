@@ -128,6 +128,8 @@ Public Class NetBillingZones
         Dim textToAdd() As String
         Dim indx As Integer = NOT_FOUND
         Dim tempString As String = ""
+        ' A connection of this call's own: one shared by concurrent requests would be closed under them.
+        Dim formDB_Connection As New OleDbConnection
         Try
             textToAdd = thisLink.Split("|")
             ' An entry with fewer than 4 pipe-separated fields is rejected with -1, and the list
@@ -201,6 +203,12 @@ Public Class NetBillingZones
                 CurrentError = "Error processing request (#3318)"
                 StackTrace = " "
             End If
+            ' The slot grown for the new entry goes again, so the list is as it was.
+            If indx = 0 Then
+                LinkedZonesList = Nothing
+            ElseIf indx > 0 Then
+                ReDim Preserve LinkedZonesList(indx - 1)
+            End If
             Return NOT_FOUND
 
         Finally
@@ -212,6 +220,7 @@ Public Class NetBillingZones
     End Function
     Public Shared Function Delete(ByRef LinkedZonesList() As String, ByVal index As Integer) As Boolean
         Dim dbopen As Boolean = False
+        Dim formDB_Connection As New OleDbConnection
         Try
 
 
@@ -253,7 +262,7 @@ Public Class NetBillingZones
                 End If
             End If
         Catch ex As Exception
-
+            Return False
         Finally
             ' The connection is closed only if the open was reached.
             If dbopen Then

@@ -40,7 +40,7 @@ Partial Class PasswordReset
         InputParams = Request.QueryString
         sKeys = InputParams.AllKeys
         For iKey = 0 To sKeys.GetUpperBound(0)
-            key = Server.HtmlEncode(sKeys(iKey))
+            key = Server.HtmlEncode(sKeys(iKey)) & ""
             sValues = InputParams.GetValues(iKey)
             For iValue = 0 To sValues.GetUpperBound(0)
                 thisValue = Server.HtmlEncode(sValues(iValue))
@@ -88,7 +88,7 @@ Partial Class PasswordReset
         Try
             If Session("LicenseStatus") = "OK" Then
                 If Session("SessionID") = "" Then
-                    Dim sCustomerID As String = auth_User(formDB_Connection, Session("UserName"), Session("TenantName"), Session("UserPK"), Session("SessionID"), Session("ActivityPK"), thisLogin, txtPassword.Text, Session("TenantPK"), Session("TenantAddressPK"), Session("UserIsAdministrator"), Session("IsSupervisoryTenant"), "")
+                    Dim sCustomerID As String = auth_User(formDB_Connection, Session("UserName"), Session("TenantName"), Session("UserPK"), Session("SessionID"), Session("ActivityPK"), thisLogin, txtPassword.Text.Trim, Session("TenantPK"), Session("TenantAddressPK"), Session("UserIsAdministrator"), Session("IsSupervisoryTenant"), "")
                     If sCustomerID = "" Then
                         'login failed
                         lblError.Text = "Invalid login/password"
@@ -187,34 +187,39 @@ Partial Class PasswordReset
                         ElseIf txtPassword.Text = txtPassword2.Text Then
                             openConnection(formDB_Connection)
 
-                            'check if previously sent
+                            Try
+                                'check if previously sent
 
-                            sSQL = "SELECT fSeconds FROM tbl_PasswordReset WHERE fUsed = " & CInt(True) & " AND fLogin = ? AND fSeconds = " & sData(1)
-                            adapter = New OleDbDataAdapter(sSQL, formDB_Connection)
-                            adapter.SelectCommand.Parameters.AddWithValue("@fLogin", thisLogin)
-                            ds = New DataSet()
-                            adapter.Fill(ds)
-                            dtRecords = New DataTable
-                            dtRecords = ds.Tables(0)
-                            If dtRecords.Rows.Count > 0 Then
-                                bInvalid = True
-                            Else
-                                Dim newPassword As String = txtPassword.Text
-                                sSQL = "UPDATE tbl_PasswordReset SET fUsed = " & "'" & CInt(True) & "'" & " WHERE fLogin = ?" & " AND fSeconds = " & sData(1)
-                                Dim command As New Data.OleDb.OleDbCommand(sSQL)
-                                command.Connection = formDB_Connection
-                                command.Parameters.AddWithValue("@fLogin", thisLogin)
-                                command.ExecuteNonQuery()
-                                sSQL = "UPDATE tbl_User SET fPassword = ? WHERE fLogin = ?"
-                                command = New Data.OleDb.OleDbCommand(sSQL)
-                                command.Connection = formDB_Connection
-                                command.Parameters.AddWithValue("@fPassword", txtPassword.Text.Trim)
-                                command.Parameters.AddWithValue("@fLogin", thisLogin)
-                                command.ExecuteNonQuery()
+                                sSQL = "SELECT fSeconds FROM tbl_PasswordReset WHERE fUsed = " & CInt(True) & " AND fLogin = ? AND fSeconds = " & sData(1)
+                                adapter = New OleDbDataAdapter(sSQL, formDB_Connection)
+                                adapter.SelectCommand.Parameters.AddWithValue("@fLogin", thisLogin)
+                                ds = New DataSet()
+                                adapter.Fill(ds)
+                                dtRecords = New DataTable
+                                dtRecords = ds.Tables(0)
+                                If dtRecords.Rows.Count > 0 Then
+                                    bInvalid = True
+                                Else
+                                    Dim newPassword As String = txtPassword.Text
+                                    sSQL = "UPDATE tbl_PasswordReset SET fUsed = " & "'" & CInt(True) & "'" & " WHERE fLogin = ?" & " AND fSeconds = " & sData(1)
+                                    Dim command As New Data.OleDb.OleDbCommand(sSQL)
+                                    command.Connection = formDB_Connection
+                                    command.Parameters.AddWithValue("@fLogin", thisLogin)
+                                    command.ExecuteNonQuery()
+                                    sSQL = "UPDATE tbl_User SET fPassword = ? WHERE fLogin = ?"
+                                    command = New Data.OleDb.OleDbCommand(sSQL)
+                                    command.Connection = formDB_Connection
+                                    command.Parameters.AddWithValue("@fPassword", txtPassword.Text.Trim)
+                                    command.Parameters.AddWithValue("@fLogin", thisLogin)
+                                    command.ExecuteNonQuery()
 
-                                login()
+                                    login()
 
-                            End If
+                                End If
+                            Finally
+                                ' After login(), which closes and disposes it itself, this does nothing.
+                                formDB_Connection.Close()
+                            End Try
                         Else
                             lblError.Text = "Passwords do not match"
                             lblError.Visible = True

@@ -891,7 +891,8 @@ Public Class Print_User_Card_Header
             End If
 
 
-            If sWeeklySchedule = "<UL></UL>" Then
+            ' With no segment rows, nothing above wrote a schedule.
+            If sWeeklySchedule = "<UL></UL>" Or sWeeklySchedule = "" Then
                 sWeeklySchedule = "<UL><LI>HVAC and/or lighting services are not scheduled and must be requested by phone as needed</LI></UL>"
             End If
 
@@ -1263,12 +1264,11 @@ Public Class Print_User_Card_Header
                     ' With no stored URL, it is built from the current request. The scheme is
                     ' always http, and the port is added unless it is 80. The path is the current
                     ' page's folder without its outer slashes: /app/cards/print.aspx gives
-                    ' "app/cards". A page at the site root makes the length -1, which throws and
-                    ' leaves theURL unchanged.
+                    ' "app/cards", and a page at the site root gives "".
                     If HttpContext.Current.Request.Url.Port = 80 Then
-                        WebURL = "http://" & HttpContext.Current.Request.Url.Host & "/" & HttpContext.Current.Request.Url.LocalPath.Substring(1, HttpContext.Current.Request.Url.LocalPath.LastIndexOf("/") - 1)
+                        WebURL = "http://" & HttpContext.Current.Request.Url.Host & "/" & HttpContext.Current.Request.Url.LocalPath.Substring(1, Math.Max(HttpContext.Current.Request.Url.LocalPath.LastIndexOf("/") - 1, 0))
                     Else
-                        WebURL = "http://" & HttpContext.Current.Request.Url.Host & ":" & HttpContext.Current.Request.Url.Port & "/" & HttpContext.Current.Request.Url.LocalPath.Substring(1, HttpContext.Current.Request.Url.LocalPath.LastIndexOf("/") - 1)
+                        WebURL = "http://" & HttpContext.Current.Request.Url.Host & ":" & HttpContext.Current.Request.Url.Port & "/" & HttpContext.Current.Request.Url.LocalPath.Substring(1, Math.Max(HttpContext.Current.Request.Url.LocalPath.LastIndexOf("/") - 1, 0))
                     End If
                 Else
                     WebURL = dbTable.Rows(0)("fWebURL")

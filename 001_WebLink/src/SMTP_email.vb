@@ -51,7 +51,13 @@ Public Class SMTP_email
             Mail.Attachments.Add(attachment)
 
             Dim smtp As New System.Net.Mail.SmtpClient
-            smtp.Send(Mail)
+            ' Disposing the message closes the attachment's file, sent or not.
+            Try
+                smtp.Send(Mail)
+            Finally
+                Mail.Dispose()
+                smtp.Dispose()
+            End Try
 
             bRetVal = True
             Return bRetVal

@@ -69,7 +69,7 @@ Module Security
                 isSupervisoryTenant = thisDataTable.Rows(0)("fSupervisorTenant")
             End If
         Catch ex As Exception
-            auth_User = False
+            auth_User = ""
         Finally
             Try
                 ' The connection is closed whether the lookup succeeded or threw.
@@ -103,16 +103,16 @@ Module Security
             cmd.ExecuteNonQuery()
             cmd.Connection.Close()
 
-            ' Jet #...# literals use the server's current-culture short date ("d") and short time
-            ' ("t") formats. Created and last-active are set to the same moment.
+            ' Jet reads #...# literals month first, so they take the invariant culture's short date
+            ' ("d") and short time ("t") formats. Created and last-active are set to the same moment.
             sqlStr = "INSERT INTO tbl_WebSessions (fPK,rUser, fCreatedDate, fCreatedTime, " & _
                                                  " fLastActiveDate, fLastActiveTime) " & _
                                                 " VALUES (?, " & _
                                                 " ?, " & _
-                                                 "#" & System.DateTime.Now.ToString("d") & "#, " & _
-                                                " #" & System.DateTime.Now.ToString("t") & "#, " & _
-                                                 "#" & System.DateTime.Now.ToString("d") & "#, " & _
-                                                " #" & System.DateTime.Now.ToString("t") & "#)"
+                                                 "#" & System.DateTime.Now.ToString("d", CultureInfo.InvariantCulture) & "#, " & _
+                                                " #" & System.DateTime.Now.ToString("t", CultureInfo.InvariantCulture) & "#, " & _
+                                                 "#" & System.DateTime.Now.ToString("d", CultureInfo.InvariantCulture) & "#, " & _
+                                                " #" & System.DateTime.Now.ToString("t", CultureInfo.InvariantCulture) & "#)"
             cmd = New System.Data.OleDb.OleDbCommand(sqlStr)
             cmd.Parameters.AddWithValue("?", tempSessionID & "")
             cmd.Parameters.AddWithValue("?", theUserPK & "")
@@ -133,13 +133,13 @@ Module Security
                                         & "VALUES (?" _
                                         & ", ?" _
                                        & ", '" _
-                                        & "', #" & Date.Now.ToString("t") _
-                                        & "#, #" & Date.Now.ToString("d") _
-                                        & "#,#" & Date.Now.ToString("t") _
-                                        & "#, #" & Date.Now.ToString("d") _
+                                        & "', #" & Date.Now.ToString("t", CultureInfo.InvariantCulture) _
+                                        & "#, #" & Date.Now.ToString("d", CultureInfo.InvariantCulture) _
+                                        & "#,#" & Date.Now.ToString("t", CultureInfo.InvariantCulture) _
+                                        & "#, #" & Date.Now.ToString("d", CultureInfo.InvariantCulture) _
                                         & "#,  'web" _
-                                        & "', #" & Date.Now.ToString("t") _
-                                        & "#, #" & Date.Now.ToString("d") _
+                                        & "', #" & Date.Now.ToString("t", CultureInfo.InvariantCulture) _
+                                        & "#, #" & Date.Now.ToString("d", CultureInfo.InvariantCulture) _
                                         & "#, " & 0 & ", " & 0 & ")"
             Dim cmd3 As New System.Data.OleDb.OleDbCommand(strSQL2)
             cmd3.Parameters.AddWithValue("?", thisUserActivityPK & "")
@@ -159,6 +159,8 @@ Module Security
             Try
                 getSessionConn.Close()
                 getSessionConn.Dispose()
+                getSessionConn2.Close()
+                getSessionConn2.Dispose()
             Catch ex As Exception
 
             End Try

@@ -33,7 +33,7 @@ Public Class SessionManagement
         theCollection = theRequest.QueryString
         arrParam = theCollection.AllKeys
         For iParam = 0 To arrParam.GetUpperBound(0)
-            ParamString = theServer.HtmlEncode(arrParam(iParam))
+            ParamString = theServer.HtmlEncode(arrParam(iParam)) & ""
             arrParamValue = theCollection.GetValues(iParam)
             ' When a key repeats, only its last value is kept. For example, ?sess=a&sess=b yields
             ' "b".

@@ -3,7 +3,7 @@ Imports System.Data.OleDb
 Imports System.DBNull
 
 Public Class User
-    Private Shared formDB_Connection As New OleDb.OleDbConnection   ' CREATE OLEDB CONNECTION FOR DATABASE LOOKUP
+    Private formDB_Connection As New OleDb.OleDbConnection   ' CREATE OLEDB CONNECTION FOR DATABASE LOOKUP
     Private Firstname As String
     Private Lastname As String
     Private Login As String

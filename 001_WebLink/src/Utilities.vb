@@ -451,6 +451,8 @@ Module Utilities
 
             getTenantsUsingSchedule = sCreateTenantList.ToString
         End If
+        thisDBconn.Close()
+        thisDBconn.Dispose()
     End Function
 
 
@@ -1106,8 +1108,9 @@ Module Utilities
     End Sub
 
     ''' <summary>
-    ''' ToShortDateString drops the time, so only a holiday row stored as that bare date matches.
-    ''' Any match returns True.
+    ''' The short date drops the time, so only a holiday row stored as that bare date matches. It
+    ''' takes the invariant culture's month-first form, as Jet reads a #...# literal. Any match
+    ''' returns True.
     ''' </summary>
     Public Function isHoliday(ByRef MyConnection As System.Data.OleDb.OleDbConnection, ByVal checkDate As Date) As Boolean
         Dim sSQL As String
@@ -1117,7 +1120,7 @@ Module Utilities
         Dim iRowCount As Integer
         Dim holidayFound As Boolean = False
 
-        sSQL = "SELECT fPK FROM tbl_Holidays WHERE fHoliday = #" & checkDate.ToShortDateString & "#"
+        sSQL = "SELECT fPK FROM tbl_Holidays WHERE fHoliday = #" & checkDate.ToString("d", CultureInfo.InvariantCulture) & "#"
         tempDataAdapter = New OleDb.OleDbDataAdapter(sSQL, MyConnection)
         tempDataSet = New DataSet
         tempDataAdapter.Fill(tempDataSet)

@@ -427,9 +427,9 @@ Public Class Utilities2
         makeAddressLines = strAddress
         Dim iPos As Integer = strAddress.IndexOf(",")
         If iPos > -1 Then
-            ' Only the first comma splits the text. Mid is 1-based, so iPos + 2 skips the comma
-            ' and the space after it. "12 Main St, Suite 4" becomes "12 Main St<br>Suite 4".
-            makeAddressLines = Left(strAddress, iPos) & "<br>" & Mid(strAddress, iPos + 2)
+            ' Only the first comma splits the text. Mid is 1-based, so iPos + 2 skips the comma,
+            ' and LTrim the space after it. "12 Main St, Suite 4" becomes "12 Main St<br>Suite 4".
+            makeAddressLines = Left(strAddress, iPos) & "<br>" & LTrim(Mid(strAddress, iPos + 2))
         End If
     End Function
 

@@ -27,6 +27,7 @@ Partial Class mConfirm_Delete
             If Session.Item("EditRateIndex") Is Nothing And Session.Item("EditHolidayIndex") Is Nothing And Session.Item("EditScheduleIndex") Is Nothing Then
                 'something went wrong if we are coming here with a blank edit variable in session. Until we can figure out why, throw this back to the index page and run away screaming
                 Response.Redirect("mEngineering_Overview.aspx?sess=" & Session("SessionID"), False)
+                Exit Sub
             End If
             Dim mIdx As Short = -1
             ' Only "Holiday" is handled; any other ConfirmType leaves the labels and text boxes

@@ -43,8 +43,13 @@ Public Class mySendMail
         smtp.DeliveryMethod = SmtpDeliveryMethod.Network
         smtp.Port = portNumber
 
-        ' Step 3: Send the MailMessage object.
-        smtp.Send(mailMessage)
+        ' Step 3: Send the MailMessage object, then release it and the server connection.
+        Try
+            smtp.Send(mailMessage)
+        Finally
+            mailMessage.Dispose()
+            smtp.Dispose()
+        End Try
 
     End Sub
     Public Sub SendMessage2(ByVal subject As String, _
@@ -85,7 +90,12 @@ Public Class mySendMail
 
 
         smtp.EnableSsl = useSSL
-        smtp.Send(mailMessage)
+        Try
+            smtp.Send(mailMessage)
+        Finally
+            mailMessage.Dispose()
+            smtp.Dispose()
+        End Try
 
     End Sub
 
