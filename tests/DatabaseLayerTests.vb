@@ -23,14 +23,16 @@ Public Class DatabaseLayerTests
         Dim sName As String = "", sTenant As String = "", sUserPK As String = "", sSession As String = "", sActivity As String = ""
         Dim sTenantPK As String = "", sAddressPK As String = "", bAdmin As Boolean
 
-        Dim sResult As String = layer.auth_User(conn, sName, sTenant, sUserPK, sSession, sActivity, "alice", "secret", sTenantPK, sAddressPK, bAdmin)
+        ' Under a day-first culture too, the session's dates are stored and read back month first.
+        Dim sResult As String = ""
+        TestDatabase.DayFirst(Sub() sResult = layer.auth_User(conn, sName, sTenant, sUserPK, sSession, sActivity, "alice", "secret", sTenantPK, sAddressPK, bAdmin))
         Assert.Equal(20, sResult.Length)
         Assert.Equal(sResult, sSession)
         Assert.Equal({"Alice Smith", "Acme", "U1", "T1", "A1"}, {sName, sTenant, sUserPK, sTenantPK, sAddressPK})
         Assert.True(bAdmin)
         Assert.Equal("U1", db.Scalar("SELECT rUser FROM tbl_WebSessions WHERE fPK = @p0", sSession))
         Assert.Equal("web", db.Scalar("SELECT fCallingNumber FROM tbl_Activity_Audit WHERE fPK = @p0 AND rUser = 'U1'", sActivity))
-        Assert.True(layer.validateSession(sSession, "U1"))
+        TestDatabase.DayFirst(Sub() Assert.True(layer.validateSession(sSession, "U1")))
         Assert.False(layer.validateSession(sSession, "U2"))
         db.Exec("UPDATE tbl_WebSessions SET fLastActiveTime = '1899-12-30 00:00:00'")
         layer.updateActiveTime(sSession)
@@ -46,10 +48,11 @@ Public Class DatabaseLayerTests
 
     <Fact>
     Public Sub SubmitRequest_StoresTheOverrideWithJetDates()
-        db.Exec("INSERT INTO tbl_Activity_Audit (fPK, rUser, rSession) VALUES ('AC1', 'U1', 'SES1')")
+        ' The login's audit row, which has no session value.
+        db.Exec("INSERT INTO tbl_Activity_Audit (fPK, rUser) VALUES ('AC1', 'U1')")
         Dim conn As Object = TestDatabase.OpenConnection(GetType(Database_SQL))
         Dim startAt As New Date(2026, 12, 24, 22, 0, 0)
-        Assert.True(layer.submitRequest(conn, startAt, "10:00 PM", "12/24/2026", "Z1", "SES1", 2, 30, "AC1", "U1"))
+        TestDatabase.DayFirst(Sub() Assert.True(layer.submitRequest(conn, startAt, "10:00 PM", "12/24/2026", "Z1", "SES1", 2, 30, "AC1", "U1")))
         conn.Close()
 
         Dim row As DataRow = db.Rows("SELECT * FROM tbl_Executed_Overrides").Rows(0)
@@ -59,7 +62,7 @@ Public Class DatabaseLayerTests
         Assert.Equal(New Date(2026, 12, 25), CDate(row("fEndDate")))
         Assert.Equal({"Z1", "U1", "AC1"}, {row("rZone"), row("rRequestingUser"), row("rActivity")})
         Assert.Equal(0, row("fExecuted"))
-        Assert.Equal(New Date(1899, 12, 30, 22, 0, 0), CDate(db.Scalar("SELECT fStartTimeRequested FROM tbl_Activity_Audit WHERE rSession = 'SES1'")))
+        Assert.Equal(New Date(1899, 12, 30, 22, 0, 0), CDate(db.Scalar("SELECT fStartTimeRequested FROM tbl_Activity_Audit WHERE fPK = 'AC1'")))
     End Sub
 
     <Fact>
@@ -72,7 +75,7 @@ Public Class DatabaseLayerTests
         Dim conn As Object = TestDatabase.OpenConnection(GetType(Database_SQL))
 
         Assert.True(layer.getHistory(conn, "U1", "K1"))
-        Assert.True(layer.getActiveRequests(conn, "U1", "K1"))
+        TestDatabase.DayFirst(Sub() Assert.True(layer.getActiveRequests(conn, "U1", "K1")))
         Assert.True(layer.getFailedRequests(conn, "U1", "K1"))
         Assert.False(layer.getPendingRequests(conn, "U1", "K1"))
         conn.Close()
@@ -105,10 +108,11 @@ Public Class DatabaseLayerTests
         Assert.True(layer.getRemainingTime(conn, "ACTIVE", iMinutes, iHours, sZone, iElapsed))
         Assert.Equal("3 (Lobby)", sZone)
         Assert.InRange(iHours * 60 + iMinutes, 149, 150)
+        Assert.InRange(iElapsed, 29, 30)
         Assert.False(layer.getRemainingTime(conn, "NONE", iMinutes, iHours, sZone, iElapsed))
 
         Dim holidays() As Date = Nothing
-        Assert.True(layer.getHolidays(conn, holidays, #1/1/2026#, #12/31/2026#))
+        TestDatabase.DayFirst(Sub() Assert.True(layer.getHolidays(conn, holidays, #1/1/2026#, #12/31/2026#)))
         Assert.Equal({Date.MinValue, #1/1/2026#, #12/25/2026#}, holidays)
         conn.Close()
     End Sub

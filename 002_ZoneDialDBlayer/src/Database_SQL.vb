@@ -64,22 +64,22 @@ Public Class Database_SQL
                 Case 0  'Check to see whether or not the last update was within the past 5 minutes
                         If thisCurrentTime.Minute > DEFAULT_SESSION_TIMEOUT_MINUTES Then
                             theSessionTimeout = DateAdd(DateInterval.Minute, -DEFAULT_SESSION_TIMEOUT_MINUTES, thisCurrentTime)
-                            thisSQL = thisSQL & "   (fLastActiveDate = #" & thisCurrentTime.ToString("d") & "# AND " _
-                                                    & "     fLastActiveTime >= #" & theSessionTimeout.ToString("t") & "#)"
+                            thisSQL = thisSQL & "   (fLastActiveDate = #" & thisCurrentTime.ToString("d", CultureInfo.InvariantCulture) & "# AND " _
+                                                    & "     fLastActiveTime >= #" & theSessionTimeout.ToString("t", CultureInfo.InvariantCulture) & "#)"
                         Else
                             theSessionTimeout = New DateTime(thisCurrentDate.Year, thisCurrentDate.Month, thisCurrentDate.Day, 0, 0, 0)
                             dDateAdd = DateAdd(DateInterval.Minute, -DEFAULT_SESSION_TIMEOUT_MINUTES, thisCurrentTime)
 
-                            thisSQL = thisSQL & "   ((fLastActiveDate = #" & thisCurrentTime.ToString("d") & "# AND " _
-                                                    & "     fLastActiveTime >= #" & theSessionTimeout.ToString("t") & "#) OR" _
-                                                    & " (fLastActiveDate = #" & todayAsDate.ToString("d") & "# AND " _
-                                                    & "     fLastActiveTime >= #" & dDateAdd.ToString("t") & "#))"
+                            thisSQL = thisSQL & "   ((fLastActiveDate = #" & thisCurrentTime.ToString("d", CultureInfo.InvariantCulture) & "# AND " _
+                                                    & "     fLastActiveTime >= #" & theSessionTimeout.ToString("t", CultureInfo.InvariantCulture) & "#) OR" _
+                                                    & " (fLastActiveDate = #" & todayAsDate.ToString("d", CultureInfo.InvariantCulture) & "# AND " _
+                                                    & "     fLastActiveTime >= #" & dDateAdd.ToString("t", CultureInfo.InvariantCulture) & "#))"
                         End If
 
                 Case Is > 0
                         dDateAdd = DateAdd(DateInterval.Minute, -20, thisCurrentTime)
-                        thisSQL = thisSQL & " (fLastActiveDate >= #" & dDateAdd.ToString("d") & "# AND " _
-                                    & " fLastActiveTime >= #" & dDateAdd.ToString("t") & "#) AND ( fCreatedDate = #" & System.DateTime.Now.ToString("d") & "#)"
+                        thisSQL = thisSQL & " (fLastActiveDate >= #" & dDateAdd.ToString("d", CultureInfo.InvariantCulture) & "# AND " _
+                                    & " fLastActiveTime >= #" & dDateAdd.ToString("t", CultureInfo.InvariantCulture) & "#) AND ( fCreatedDate = #" & System.DateTime.Now.ToString("d", CultureInfo.InvariantCulture) & "#)"
             End Select
             myDBmanager.openConnection(thisConn)
             thisDataAdapter = New OleDbDataAdapter(thisSQL, thisConn)
@@ -103,7 +103,7 @@ Public Class Database_SQL
 
     Public Sub updateActiveTime(ByVal theSessionID As String)
         Dim sSQL As String
-        sSQL = "UPDATE tbl_WebSessions SET fLastActiveTime = #" & System.DateTime.Now.ToString("t") & "# WHERE fPK = '" & Replace(theSessionID, "'", "''") & "'"
+        sSQL = "UPDATE tbl_WebSessions SET fLastActiveTime = #" & System.DateTime.Now.ToString("t", CultureInfo.InvariantCulture) & "# WHERE fPK = '" & Replace(theSessionID, "'", "''") & "'"
         executeSQL(sSQL)
     End Sub
 
@@ -362,8 +362,8 @@ Public Class Database_SQL
             thisSQL = "INSERT INTO tbl_WebSessions " _
                             & "(fPK,rUser, fCreatedDate, fCreatedTime,  fLastActiveDate, fLastActiveTime) " _
                             & "VALUES ('" & thisSessionPK & "', '" & Replace(theUserPK, "'", "''") & "', #" _
-                            & System.DateTime.Now.ToString("d") & "#, #" & System.DateTime.Now.ToString("t") _
-                            & "#, #" & System.DateTime.Now.ToString("d") & "#, #" & System.DateTime.Now.ToString("t") & "#)"
+                            & System.DateTime.Now.ToString("d", CultureInfo.InvariantCulture) & "#, #" & System.DateTime.Now.ToString("t", CultureInfo.InvariantCulture) _
+                            & "#, #" & System.DateTime.Now.ToString("d", CultureInfo.InvariantCulture) & "#, #" & System.DateTime.Now.ToString("t", CultureInfo.InvariantCulture) & "#)"
             Dim sqlCmd As New OleDbCommand(thisSQL)
 
             sqlCmd.Connection = thisConn
@@ -382,10 +382,10 @@ Public Class Database_SQL
                         & "fDurationRequested, fDurationMinutes" _
                         & ")" _
                         & "VALUES ('" & thisUserActivityPK & "', '" & Replace(theUserPK, "'", "''") & "', '', " _
-                        & "#" & System.DateTime.Now.ToString("t") & "#, #" & System.DateTime.Now.ToString("d") & "#," _
-                        & "#" & System.DateTime.Now.ToString("t") & "#, #" & System.DateTime.Now.ToString("d") & "#, " _
+                        & "#" & System.DateTime.Now.ToString("t", CultureInfo.InvariantCulture) & "#, #" & System.DateTime.Now.ToString("d", CultureInfo.InvariantCulture) & "#," _
+                        & "#" & System.DateTime.Now.ToString("t", CultureInfo.InvariantCulture) & "#, #" & System.DateTime.Now.ToString("d", CultureInfo.InvariantCulture) & "#, " _
                         & " 'web', " _
-                        & "#" & System.DateTime.Now.ToString("t") & "#, #" & System.DateTime.Now.ToString("d") & "#" _
+                        & "#" & System.DateTime.Now.ToString("t", CultureInfo.InvariantCulture) & "#, #" & System.DateTime.Now.ToString("d", CultureInfo.InvariantCulture) & "#" _
                         & ", 0, 0)"
 
             Dim sqlCmd3 As New OleDbCommand(thisSQL)
@@ -403,6 +403,8 @@ Public Class Database_SQL
             Try
                 thisConn.Close()
                 thisConn.Dispose()
+                thisConn2.Close()
+                thisConn2.Dispose()
             Catch ex As Exception
             End Try
         End Try
@@ -482,9 +484,9 @@ Public Class Database_SQL
                                 & " INTO tt_Preschedule_web_" & thisUserKey & " FROM tbl_Executed_Overrides TEO INNER JOIN tbl_Zone TZ ON TEO.rZone = TZ.fPK " _
                                 & " WHERE fExecuted = 0 AND (fCancelled IS NULL OR fCancelled = 0) AND " _
                                 & " (fExecuteTryCount IS NULL OR fExecuteTryCount <= " & MAX_RETRY_COUNT & ") " _
-                                & " AND ((fStartDate > #" & System.DateTime.Now.ToShortDateString() & "#) OR " _
-                                & "      (fEndDate >= #" & System.DateTime.Now.ToShortDateString() & "# " _
-                                & "       AND fEndTime > #" & System.DateTime.Now.ToShortTimeString() & "#)) " _
+                                & " AND ((fStartDate > #" & System.DateTime.Now.ToString("d", CultureInfo.InvariantCulture) & "#) OR " _
+                                & "      (fEndDate >= #" & System.DateTime.Now.ToString("d", CultureInfo.InvariantCulture) & "# " _
+                                & "       AND fEndTime > #" & System.DateTime.Now.ToString("t", CultureInfo.InvariantCulture) & "#)) " _
                                 & "       AND fType <> " & CURTAIL_OVERRIDE & " " _
                                 & "AND rRequestingUser = '" & Replace(thisUserPK, "'", "''") & "' "
 
@@ -494,10 +496,10 @@ Public Class Database_SQL
                                 & " INTO tt_Preschedule_web_" & thisUserKey & " FROM tbl_Executed_Overrides TEO INNER JOIN tbl_Zone TZ ON TEO.rZone = TZ.fPK " _
                                 & " WHERE fExecuted = 0 AND (fCancelled IS NULL OR fCancelled = 0) AND " _
                                 & " (fExecuteTryCount IS NULL OR fExecuteTryCount <= " & MAX_RETRY_COUNT & ") " _
-                                & " AND ((fStartDate > #" & System.DateTime.Now.ToShortDateString() & "#) OR " _
-                                & "      (fEndDate >= #" & System.DateTime.Now.ToShortDateString() & "# " _
-                                & "       AND fStartDate = #" & System.DateTime.Now.ToShortDateString() & "# " _
-                                & "       AND fStartTime > #" & System.DateTime.Now.ToShortTimeString() & "#)) " _
+                                & " AND ((fStartDate > #" & System.DateTime.Now.ToString("d", CultureInfo.InvariantCulture) & "#) OR " _
+                                & "      (fEndDate >= #" & System.DateTime.Now.ToString("d", CultureInfo.InvariantCulture) & "# " _
+                                & "       AND fStartDate = #" & System.DateTime.Now.ToString("d", CultureInfo.InvariantCulture) & "# " _
+                                & "       AND fStartTime > #" & System.DateTime.Now.ToString("t", CultureInfo.InvariantCulture) & "#)) " _
                                 & "       AND fType <> " & CURTAIL_OVERRIDE & " " _
                                 & "AND rRequestingUser = '" & Replace(thisUserPK, "'", "''") & "' "
 
@@ -562,9 +564,9 @@ Public Class Database_SQL
         Catch ex As Exception
         End Try
 
-        dDate = System.DateTime.Now.ToShortDateString()
+        dDate = System.DateTime.Now.ToString("d", CultureInfo.InvariantCulture)
         dTime = System.DateTime.Now
-        sTime = dTime.ToShortTimeString
+        sTime = dTime.ToString("t", CultureInfo.InvariantCulture)
 
         thisPendSQL = "SELECT fEndTime, fEndDate, fOPCTagName, TZ.fName AS ZoneName, TZ.fZoneNumber, fDeviceAddress, " _
                         & " fInstanceNumber, fTimeDuration, fDurationMinutes, fObjectCode, fAttribute, fStartDate, fStartTime, " _
@@ -609,8 +611,8 @@ Public Class Database_SQL
         Catch ex As Exception
         End Try
 
-        dDate = System.DateTime.Now.ToShortDateString()
-        sTime = System.DateTime.Now.ToShortTimeString
+        dDate = System.DateTime.Now.ToString("d", CultureInfo.InvariantCulture)
+        sTime = System.DateTime.Now.ToString("t", CultureInfo.InvariantCulture)
         thisPendSQL = "SELECT fEndTime, fEndDate, fOPCTagName, TZ.fName AS ZoneName, TZ.fZoneNumber, fDeviceAddress, " _
                         & " fInstanceNumber, fTimeDuration, fDurationMinutes, fObjectCode, fAttribute, fStartDate, fStartTime, " _
                         & " fCallConfirmedTime, fCallConfirmedDate, fExecuteTryCount, fType, TEO.fPK as RequestPK " _
@@ -677,7 +679,7 @@ Public Class Database_SQL
             thisStartTime = CType(thisTable.Rows(0).Item("fStartTime"), DateTime)
             thisStartDate = CType(thisTable.Rows(0).Item("fStartDate"), DateTime)
             thisStartDate = New DateTime(thisStartDate.Year, thisStartDate.Month, thisStartDate.Day, thisStartTime.Hour, thisStartTime.Minute, 0)
-            elapsedMinutes = DateDiff(DateInterval.Minute, sCurrentTime, thisStartDate)
+            elapsedMinutes = DateDiff(DateInterval.Minute, thisStartDate, sCurrentTime)
 
             If lDiff > 59 Then
                 remHours = Math.Floor(lDiff / 60)
@@ -736,8 +738,8 @@ Public Class Database_SQL
         Dim thisEndDateAsString As String
         NewOverridePK = myDBmanager.CreatePrimaryKey(Database_SQL.TBL_EXECUTED_OVERRIDES)
 
-        Dim dCurrentDateTime As String = "#" & System.DateTime.Now.ToString("T") & "#"
-        Dim dCurrentDate As String = "#" & System.DateTime.Now.ToString("d") & "#"
+        Dim dCurrentDateTime As String = "#" & System.DateTime.Now.ToString("T", CultureInfo.InvariantCulture) & "#"
+        Dim dCurrentDate As String = "#" & System.DateTime.Now.ToString("d", CultureInfo.InvariantCulture) & "#"
         Dim dCompleteTime As DateTime = DateAdd(DateInterval.Hour, thisRequestHours, thisStartDateTime)
         dCompleteTime = DateAdd(DateInterval.Minute, thisRequestMinutes, dCompleteTime)
 
@@ -745,19 +747,20 @@ Public Class Database_SQL
         thisSQLEndDate = dCompleteTime.ToString("d")
 
         Dim sqlCmd2 As New OleDbCommand("UPDATE tbl_Activity_Audit SET rZone = '" & Replace(thisZonePK, "'", "''") & "', " _
-                                        & "fCallEndTime = #" & System.DateTime.Now.ToString("t") & "#, fCallEndDate = #" & System.DateTime.Now.ToString("d") & "#, " _
+                                        & "fCallEndTime = #" & System.DateTime.Now.ToString("t", CultureInfo.InvariantCulture) & "#, fCallEndDate = #" & System.DateTime.Now.ToString("d", CultureInfo.InvariantCulture) & "#, " _
                                         & "fStartTimeRequested = ?, " _
                                         & "fStartDateRequested = ?, " _
                                         & "fDurationRequested = " & thisRequestHours & ", fDurationMinutes = " & thisRequestMinutes _
-                                        & " WHERE rSession = '" & Replace(thisSessionID, "'", "''") & "'")
+                                        & " WHERE fPK = ?")
         sqlCmd2.Parameters.AddWithValue("?", thisStartTime)
         sqlCmd2.Parameters.AddWithValue("?", thisStartDate)
+        sqlCmd2.Parameters.AddWithValue("?", thisActivityPK & "")
         sqlCmd2.Connection = thisConn
         sqlCmd2.ExecuteNonQuery()
 
         Dim thisEndDateTime = dCompleteTime
-        thisEndTimeAsString = "#" & thisEndDateTime.ToString("T") & "#"
-        thisEndDateAsString = "#" & thisEndDateTime.ToString("d") & "#"
+        thisEndTimeAsString = "#" & thisEndDateTime.ToString("T", CultureInfo.InvariantCulture) & "#"
+        thisEndDateAsString = "#" & thisEndDateTime.ToString("d", CultureInfo.InvariantCulture) & "#"
 
         thisSQL = "INSERT INTO tbl_Executed_Overrides" _
                 & "(fPK, rActivity, rZone, fStartTime, " _
@@ -798,7 +801,7 @@ Public Class Database_SQL
         End Try
 
         sSQL = "SELECT * FROM tbl_Holidays " _
-              & " WHERE fHoliday >= #" & startDate.Date & "# AND fHoliday <= #" & endDate.Date & "# " _
+              & " WHERE fHoliday >= #" & startDate.ToString("d", CultureInfo.InvariantCulture) & "# AND fHoliday <= #" & endDate.ToString("d", CultureInfo.InvariantCulture) & "# " _
               & " ORDER BY fHoliday"
 
         Dim sqlCmd2 As New OleDbCommand(sSQL)
