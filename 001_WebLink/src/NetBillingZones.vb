@@ -7,7 +7,6 @@ Public Class NetBillingZones
     Public Shared StackTrace As String
     Private Const NOT_FOUND As Short = -1
     Public Const NUM_FIELDS As Short = 4
-    Private Shared formDB_Connection As New OleDbConnection
 
     Public Shared Function Initialize(ByRef LinkedZonesList() As String) As Boolean
         Dim sqlString As String = ""
