@@ -131,7 +131,7 @@ Public Class LinkedUsers
                 Return True
             End If
 
-            newPK = Utilities.CreatePrimaryKey("14")
+            newPK = Utilities.CreatePrimaryKey(_TBL_USER)
             Call openConnection(formDB_Connection)
 
             '----Create Alt User  ------------------
@@ -296,9 +296,9 @@ Public Class LinkedUsers
             For i As Integer = 0 To LinkedUserList.Length - 1
                 If (Not LinkedUserList(i) Is Nothing) Then
                     Pieces = LinkedUserList(i).Split("|")
-                    If (Pieces.Length >= 5) Then
-                        If (Pieces(0) = userPK And Pieces(3) = TenantPK) Then
-                            Delete(LinkedUserList, userPK, Pieces(1))
+                    If (Pieces.Length >= NUM_LINKED_LIST_FIELDS) Then
+                        If (Pieces(SUPERUSER_PK) = userPK And Pieces(LINKEDTENANT_PK) = TenantPK) Then
+                            Delete(LinkedUserList, userPK, Pieces(ALTUSER_PK))
                             Return True
                         End If
                     End If
@@ -315,9 +315,9 @@ Public Class LinkedUsers
             For i As Integer = 0 To LinkedUserList.Length - 1
                 If (Not LinkedUserList(i) Is Nothing) Then
                     Pieces = LinkedUserList(i).Split("|")
-                    If (Pieces.Length >= 5) Then
-                        If (Pieces(0) = userPK) Then
-                            Return Pieces(2)
+                    If (Pieces.Length >= NUM_LINKED_LIST_FIELDS) Then
+                        If (Pieces(SUPERUSER_PK) = userPK) Then
+                            Return Pieces(SUPERUSER_PROFILE)
                         End If
                     End If
                 End If
@@ -445,8 +445,8 @@ Public Class LinkedUsers
             For i As Integer = 0 To LinkedUserList.Length - 1
                 If (Not LinkedUserList(i) Is Nothing) Then
                     Pieces = LinkedUserList(i).Split("|")
-                    If (Pieces.Length >= 5) Then
-                        If (Pieces(0) = user1pk And Pieces(1) = user2pk) Then
+                    If (Pieces.Length >= NUM_LINKED_LIST_FIELDS) Then
+                        If (Pieces(SUPERUSER_PK) = user1pk And Pieces(ALTUSER_PK) = user2pk) Then
                             Return i
                         End If
                     End If
@@ -470,9 +470,9 @@ Public Class LinkedUsers
             For i As Integer = 0 To LinkedUserList.Length - 1
                 If (Not LinkedUserList(i) Is Nothing) Then
                     Pieces = LinkedUserList(i).Split("|")
-                    If (Pieces.Length >= 5) Then
-                        If (Pieces(0) = user1pk) Then
-                            pk = Pieces(1)
+                    If (Pieces.Length >= NUM_LINKED_LIST_FIELDS) Then
+                        If (Pieces(SUPERUSER_PK) = user1pk) Then
+                            pk = Pieces(ALTUSER_PK)
                             If (GetLinkedLoginPKs.IndexOf(pk) = -1) Then
                                 If (GetLinkedLoginPKs = "") Then
                                     GetLinkedLoginPKs = "'" & pk & "'"
@@ -501,9 +501,9 @@ Public Class LinkedUsers
             For i As Integer = 0 To LinkedUserList.Length - 1
                 If (Not LinkedUserList(i) Is Nothing) Then
                     Pieces = LinkedUserList(i).Split("|")
-                    If (Pieces.Length >= 5) Then
-                        If (Pieces(0) = user1pk) Then
-                            pk = Pieces(3)
+                    If (Pieces.Length >= NUM_LINKED_LIST_FIELDS) Then
+                        If (Pieces(SUPERUSER_PK) = user1pk) Then
+                            pk = Pieces(LINKEDTENANT_PK)
                             If (GetLinkedTenantPKs.IndexOf(pk) = -1) Then
                                 If (GetLinkedTenantPKs = "") Then
                                     GetLinkedTenantPKs = "'" & pk & "'"

@@ -212,7 +212,7 @@ Public Class NetBilling
 
         Dim NetBillRequest_new As NetBillRequest
         ' No existing slot took the request, so an empty slot is appended at the end.
-        If Add = -1 Then
+        If Add = NEW_PAIR Then
             ' > new request
             If allPairedZones Is Nothing Then
                 Add = 0

@@ -88,7 +88,7 @@ Module Security
         Dim getSessionConn2 As New System.Data.OleDb.OleDbConnection
         Dim cmd As System.Data.OleDb.OleDbCommand
         Dim sqlStr As String
-        Dim tempSessionID As String = Utilities.CreatePrimaryKey("23")
+        Dim tempSessionID As String = Utilities.CreatePrimaryKey(_TBL_WEB_SESSIONS)
         Dim tempTime As DateTime = DateTime.Now
 
         createUserSession = ""
@@ -124,7 +124,7 @@ Module Security
             cmd.Dispose()
             ' The activity PK is assigned before the audit insert runs, so the caller may receive
             ' it even when that insert fails.
-            thisUserActivityPK = Utilities.CreatePrimaryKey("10")
+            thisUserActivityPK = Utilities.CreatePrimaryKey(_TBL_ACTIVITY_AUDIT)
             'create Activity record
             Dim strSQL2 As String = "INSERT INTO tbl_Activity_Audit (fPK, rUser, rZone, fCallStartTime, " _
                                         & "fCallStartDate, fCallEndTime, fCallEndDate, fCallingNumber, " _

@@ -22,7 +22,7 @@ Public Class User
 
 
     Public Sub New(ByRef UserPK As String, ByVal first As String, ByVal last As String, ByVal sLogin As String, ByVal sPassword As String, ByVal sPhone As String, ByVal sEmail As String, ByVal bAdministrator As Boolean, ByVal sSuperUser As Boolean, ByVal iZones() As Integer, ByVal isIndirectUser As Boolean, ByVal TenantPK As String, Optional ByVal RootPK As String = "")
-        UserPK = Utilities.CreatePrimaryKey("14")
+        UserPK = Utilities.CreatePrimaryKey(_TBL_USER)
         Me.User_PK = UserPK
         Firstname = first
         Lastname = last

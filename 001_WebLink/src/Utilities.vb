@@ -274,17 +274,14 @@ Module Utilities
         ' The upper bound is 8, so the array holds 9 bytes.
         Dim abRandom(8) As Byte
         Dim sPrimaryKey As String
-        Dim cc As Char
 
         System.Security.Cryptography.RandomNumberGenerator.Create().GetBytes(abRandom)
         sPrimaryKey = sTablePrefix & BitConverter.ToString(abRandom).Replace("-", "")
 
-        cc = CChar("B")
-
-        If Len(sPrimaryKey) < 20 Then
-            sPrimaryKey = sPrimaryKey.PadRight(20, cc)
-        ElseIf Len(sPrimaryKey) > 20 Then
-            sPrimaryKey = sPrimaryKey.Substring(1, 20)
+        If Len(sPrimaryKey) < PRIMARY_KEY_LENGTH Then
+            sPrimaryKey = sPrimaryKey.PadRight(PRIMARY_KEY_LENGTH, "B"c)
+        ElseIf Len(sPrimaryKey) > PRIMARY_KEY_LENGTH Then
+            sPrimaryKey = sPrimaryKey.Substring(1, PRIMARY_KEY_LENGTH)
         End If
 
         Return sPrimaryKey

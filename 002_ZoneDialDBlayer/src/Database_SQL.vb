@@ -426,8 +426,8 @@ Public Class Database_SQL
                         "SELECT tbl_User.*, tbl_User.fPK as UserPK, tbl_Tenant.fName as TenantName, " _
                         & " tbl_Tenant.rBillingAddress as TenantAddressPK " _
                         & " FROM tbl_User INNER JOIN tbl_Tenant ON tbl_User.rTenant = tbl_Tenant.fPK " _
-                        & " WHERE fLogin = '" & Replace(thisUserID, "'", "''") & "' AND fPassword = '" & Replace(thisUserAccessCode, "'", "''") & "' AND tbl_User.fDeleted = " & 0 & " AND tbl_Tenant.fDeleted = " & 0 _
-                        & " AND fIndirectLogin = " & 0
+                        & " WHERE fLogin = '" & Replace(thisUserID, "'", "''") & "' AND fPassword = '" & Replace(thisUserAccessCode, "'", "''") & "' AND tbl_User.fDeleted = " & BOOL_DB_NO & " AND tbl_Tenant.fDeleted = " & BOOL_DB_NO _
+                        & " AND fIndirectLogin = " & BOOL_DB_NO
 
         Dim thisDataAdapter2 As New OleDbDataAdapter(thisSQL, thisConn)
         Dim thisDataset2 As New DataSet
