@@ -124,16 +124,16 @@ Public Class NetBillingZones
     End Function
 
     Public Shared Function Add(ByRef LinkedZonesList() As String, ByVal thisLink As String, Optional ByVal insertToDB As Boolean = True) As Integer
-        Dim textToAdd() As String
+        Dim linkFields() As String
         Dim indx As Integer = NOT_FOUND
-        Dim tempString As String = ""
+        Dim sSelectSQL As String = ""
         ' A connection of this call's own: one shared by concurrent requests would be closed under them.
         Dim formDB_Connection As New OleDbConnection
         Try
-            textToAdd = thisLink.Split("|")
+            linkFields = thisLink.Split("|")
             ' An entry with fewer than 4 pipe-separated fields is rejected with -1, and the list
             ' is left unchanged.
-            If textToAdd.Length < NUM_FIELDS Then
+            If linkFields.Length < NUM_FIELDS Then
                 Return indx
             End If
 
@@ -159,15 +159,15 @@ Public Class NetBillingZones
                 Utilities.openConnection(formDB_Connection)
 
                 'insert lights only zone into rel table with combined link zone
-                tempString = "SELECT rCombinedZone FROM rel_Zone_NetBilling" & _
+                sSelectSQL = "SELECT rCombinedZone FROM rel_Zone_NetBilling" & _
                              " WHERE rCombinedZone = ?" & _
                              " AND rLightsOnlyZone = ?"
 
-                Dim da As New System.Data.OleDb.OleDbDataAdapter(tempString, formDB_Connection)
+                Dim da As New System.Data.OleDb.OleDbDataAdapter(sSelectSQL, formDB_Connection)
                 ' OLE DB binds ? markers by position, not by name. This order follows the WHERE
                 ' clause: combined zone first, then lights-only zone.
-                da.SelectCommand.Parameters.AddWithValue("@rCombinedZone", textToAdd(2))
-                da.SelectCommand.Parameters.AddWithValue("@rLightsOnlyZone", textToAdd(0))
+                da.SelectCommand.Parameters.AddWithValue("@rCombinedZone", linkFields(2))
+                da.SelectCommand.Parameters.AddWithValue("@rLightsOnlyZone", linkFields(0))
                 Dim ds As New DataSet
 
 
@@ -184,8 +184,8 @@ Public Class NetBillingZones
                     Dim thisCommand As New OleDbCommand(sSQL)
                     thisCommand.Connection = formDB_Connection
                     ' Here the order follows the column list, so the lights-only zone comes first.
-                    thisCommand.Parameters.AddWithValue("@rLightsOnlyZone", textToAdd(0))
-                    thisCommand.Parameters.AddWithValue("@rCombinedZone", textToAdd(2))
+                    thisCommand.Parameters.AddWithValue("@rLightsOnlyZone", linkFields(0))
+                    thisCommand.Parameters.AddWithValue("@rCombinedZone", linkFields(2))
                     thisCommand.ExecuteNonQuery()
                 End If
             End If
@@ -229,17 +229,17 @@ Public Class NetBillingZones
                 dbopen = True
 
                 'now delete the record in the DB
-                Dim textToAdd() As String = CStr(LinkedZonesList(index)).Split("|")
+                Dim linkFields() As String = CStr(LinkedZonesList(index)).Split("|")
 
                 ' Entries with fewer than 3 fields have no key to delete by, but they are still
                 ' removed from the list.
-                If textToAdd.Length >= 3 Then
+                If linkFields.Length >= 3 Then
                     Dim sSQL = "DELETE FROM rel_Zone_NetBilling WHERE rLightsOnlyZone = ?" & " AND rCombinedZone = ?"
 
                     Dim thisCommand As New OleDbCommand(sSQL)
                     thisCommand.Connection = formDB_Connection
-                    thisCommand.Parameters.AddWithValue("@rLightsOnlyZone", textToAdd(0))
-                    thisCommand.Parameters.AddWithValue("@rCombinedZone", textToAdd(2))
+                    thisCommand.Parameters.AddWithValue("@rLightsOnlyZone", linkFields(0))
+                    thisCommand.Parameters.AddWithValue("@rCombinedZone", linkFields(2))
                     thisCommand.ExecuteNonQuery()
 
                 End If

@@ -1139,7 +1139,7 @@ Module Utilities
         Dim tempDataSet As New DataSet 'Note the Type
         Dim tempDataTable As DataTable
         Dim iRowCount As Integer
-        Dim holidayFound As Boolean = False
+        Dim supervisorFound As Boolean = False
 
         If Not tenantPK Is Nothing Then
             ' Jet stores Yes/No true as -1 (BOOL_DB_YES). A value of 1 is also accepted. A Nothing
@@ -1157,11 +1157,11 @@ Module Utilities
             iRowCount = tempDataTable.Rows.Count
 
             If iRowCount Then
-                holidayFound = True
+                supervisorFound = True
             End If
         End If
 
-        Return holidayFound
+        Return supervisorFound
     End Function
 
     ''' <summary>

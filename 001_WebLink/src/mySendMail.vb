@@ -27,10 +27,10 @@ Public Class mySendMail
 
         ' STEP 1: Compose Email
         ' Set the recipient address of the mail message
-        Dim MySender As New System.Net.Mail.MailAddress(toAddress)
+        Dim MyRecipient As New System.Net.Mail.MailAddress(toAddress)
         Dim mailMessage As New MailMessage
 
-        mailMessage.[To].Add(MySender)
+        mailMessage.[To].Add(MyRecipient)
         ' Set the sender address of the mail message             
         mailMessage.From = New MailAddress(senderEmail)
         ' Set the subject and body of the mail message
@@ -72,10 +72,10 @@ Public Class mySendMail
         ' STEP 1: Compose Email
         ' Set the recipient address of the mail message
 
-        Dim MySender As New System.Net.Mail.MailAddress(toAddress)
+        Dim MyRecipient As New System.Net.Mail.MailAddress(toAddress)
         Dim mailMessage As New MailMessage
 
-        mailMessage.[To].Add(MySender)
+        mailMessage.[To].Add(MyRecipient)
         ' Set the sender address of the mail message             
         mailMessage.From = New MailAddress(senderEmail)
         ' Set the subject and body of the mail message

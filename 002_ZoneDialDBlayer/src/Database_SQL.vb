@@ -666,7 +666,7 @@ Public Class Database_SQL
         Dim thisTable As New DataTable
         thisTable = thisDataset.Tables(0)
 
-        Dim sCurrentTime As DateTime = System.DateTime.Now
+        Dim dCurrentTime As DateTime = System.DateTime.Now
         Dim lDiff As Long
         Dim lzoneNumber As Long
 
@@ -674,12 +674,12 @@ Public Class Database_SQL
             thisEndTime = CType(thisTable.Rows(0).Item("fEndTime"), DateTime)
             thisEndDate = CType(thisTable.Rows(0).Item("fEndDate"), DateTime)
             thisEndDate = New DateTime(thisEndDate.Year, thisEndDate.Month, thisEndDate.Day, thisEndTime.Hour, thisEndTime.Minute, 0)
-            lDiff = DateDiff(DateInterval.Minute, sCurrentTime, thisEndDate)
+            lDiff = DateDiff(DateInterval.Minute, dCurrentTime, thisEndDate)
 
             thisStartTime = CType(thisTable.Rows(0).Item("fStartTime"), DateTime)
             thisStartDate = CType(thisTable.Rows(0).Item("fStartDate"), DateTime)
             thisStartDate = New DateTime(thisStartDate.Year, thisStartDate.Month, thisStartDate.Day, thisStartTime.Hour, thisStartTime.Minute, 0)
-            elapsedMinutes = DateDiff(DateInterval.Minute, thisStartDate, sCurrentTime)
+            elapsedMinutes = DateDiff(DateInterval.Minute, thisStartDate, dCurrentTime)
 
             If lDiff > 59 Then
                 remHours = Math.Floor(lDiff / 60)
