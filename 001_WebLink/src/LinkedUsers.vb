@@ -30,7 +30,6 @@ Public Class LinkedUsers
     Public Shared Function Initialize(ByRef LinkedUserList() As String) As Boolean
         Dim SQLQuery As String
         Dim tempdbConnection As New OleDbConnection
-        Dim j As Integer = 0
 
         Try
 
@@ -62,8 +61,6 @@ Public Class LinkedUsers
                     Dim ThisRow As DataRow = DBTable.Rows(i)
                     Dim LeftUser As String = ThisRow("LeftUser") & " (" & ThisRow("LeftTenant") & ")"
                     Add(LinkedUserList, ThisRow("LeftUserPK"), ThisRow("rightUserPK"), ThisRow("rightTenantPK"), LeftUser, ThisRow("RightTenant"))
-
-                    j = j + 1
                     ThisRow = Nothing
                 Next
 

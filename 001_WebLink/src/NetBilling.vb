@@ -210,7 +210,6 @@ Public Class NetBilling
         newSlot.l_ZoneNumber = lowZoneNumber
         newSlot.h_ZoneNumber = highZoneNumber
 
-        Dim NetBillRequest_new As NetBillRequest
         ' No existing slot took the request, so an empty slot is appended at the end.
         If Add = NEW_PAIR Then
             ' > new request
@@ -222,13 +221,8 @@ Public Class NetBilling
                 ReDim Preserve allPairedZones(Add)
             End If
             ' Nothing on a structure resets every field, so both halves start inactive.
-            NetBillRequest_new = Nothing
-
-
             ' always new request
-            allPairedZones(Add) = NetBillRequest_new
-        Else
-            NetBillRequest_new = allPairedZones(Add)
+            allPairedZones(Add) = Nothing
         End If
 
         ' skipAdd means getAddIndex already adjusted an existing slot in place.
@@ -315,7 +309,6 @@ Public Class NetBilling
     ''' entry must be the spare slot Add appended. Otherwise newSlot goes to newIndex.
     ''' </summary>
     Private Shared Sub InsertSlot(ByVal curIndex As Integer, ByVal newIndex As Integer, ByVal newSlot As NetBillRequest)
-        Dim NetBillRequest_new As NetBillRequest
         Dim inserted As Boolean = False
         If newSlot.LO_active Then
             Dim i As Integer

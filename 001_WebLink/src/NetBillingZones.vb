@@ -9,16 +9,10 @@ Public Class NetBillingZones
     Public Const NUM_FIELDS As Short = 4
 
     Public Shared Function Initialize(ByRef LinkedZonesList() As String) As Boolean
-        Dim sqlString As String = ""
         Dim myConn As New OleDbConnection
-        Dim myCommand As OleDbCommand
 
         Try
             Dim sSQL As String
-
-            Dim iCount As Int16 = 0
-            Dim iIndex As Integer = 0
-            Dim sZones() As String = Nothing
 
             ' The connection is always closed and disposed in Finally, including when the query
             ' fails.
@@ -55,8 +49,6 @@ Public Class NetBillingZones
                     thisLink = row.Item("PK2") & "|" & "#" & row.Item("Zone2") & " " & row.Item("zone2name") & "|" & row.Item("PK1") & "|" & "#" & row.Item("Zone1") & " " & row.Item("zone1name")
                     ' Loading only fills the list, so nothing is written back to the table.
                     Add(LinkedZonesList, thisLink, False)
-
-                    iIndex = iIndex + 1
                     row = Nothing
                 Next
             End If
@@ -229,7 +221,7 @@ Public Class NetBillingZones
                 dbopen = True
 
                 'now delete the record in the DB
-                Dim linkFields() As String = CStr(LinkedZonesList(index)).Split("|")
+                Dim linkFields() As String = LinkedZonesList(index).Split("|")
 
                 ' Entries with fewer than 3 fields have no key to delete by, but they are still
                 ' removed from the list.

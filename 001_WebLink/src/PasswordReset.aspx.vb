@@ -57,8 +57,6 @@ Partial Class PasswordReset
             End Select
         Next
 
-        Dim bHandled As Boolean = False
-
         If Page.IsPostBack Then Exit Sub
 
         Session("SessionID") = ""
@@ -200,7 +198,6 @@ Partial Class PasswordReset
                                 If dtRecords.Rows.Count > 0 Then
                                     bInvalid = True
                                 Else
-                                    Dim newPassword As String = txtPassword.Text
                                     sSQL = "UPDATE tbl_PasswordReset SET fUsed = " & "'" & CInt(True) & "'" & " WHERE fLogin = ?" & " AND fSeconds = " & sData(1)
                                     Dim command As New Data.OleDb.OleDbCommand(sSQL)
                                     command.Connection = formDB_Connection

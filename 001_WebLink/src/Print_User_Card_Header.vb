@@ -272,14 +272,7 @@ Public Class Print_User_Card_Header
     ''' setStartTimes and setEndTimes. With no segment rows, sWeeklySchedule is left as passed in.
     ''' </summary>
     Public Sub getOccSchedDisplayString(ByVal sFindPK As String, ByRef sWeeklySchedule As String) 'use this version so i dont have to fill out all the arrays for the PC version
-        Dim bIncludeTenant As Boolean = False
-        Dim sTenantName As String = ""
-        Dim bHavePastTense As Boolean = True
-        Dim bFillGrid As Boolean = True
-
         Dim sSQL As String
-        Dim thisUserCard As UserCard_Info
-        Dim iStartHour As Integer
         Dim iDay As Integer
         Dim dStartHour As Double
 
@@ -320,7 +313,6 @@ Public Class Print_User_Card_Header
 
                 Dim tempState As String = ""
                 Dim iStartDay As Short = 1
-                Dim iNumRows As Integer = 0
                 Dim iDays As Integer
                 Dim i As Integer
 
@@ -437,8 +429,6 @@ Public Class Print_User_Card_Header
                                 ' previous day was already closed at 24.
                                 If iDay = iStartDay Or dStartHour > 0 Then
                                     setEndTimes(iDay, dStartHour)
-                                Else
-                                    Dim tmp As Integer = 1
                                 End If
                             Else
 
@@ -473,7 +463,6 @@ Public Class Print_User_Card_Header
                 'the rows for each day of the week into a single description
                 Dim bDayDone(8) As Boolean
                 Dim sTimes As String = ""
-                Dim sSchedDescription As String = ""
                 Dim iNumWeeklyScheds As Integer = 0
 
                 ' Days whose six start/end pairs all match are merged into one line that lists the
@@ -482,7 +471,6 @@ Public Class Print_User_Card_Header
                 For iDays = 1 To 8
                     If Not bDayDone(iDays) Then
                         sTimes = ""
-                        sSchedDescription = ""
 
                         buildTimeStringNew(sTimes, g_thisUserCard.startTime1(iDays), g_thisUserCard.endTime1(iDays))
                         buildTimeStringNew(sTimes, g_thisUserCard.startTime2(iDays), g_thisUserCard.endTime2(iDays))
@@ -651,12 +639,8 @@ Public Class Print_User_Card_Header
     Public Sub getScheduleTimes(ByVal sFindPK As String, ByRef sWeeklySchedule As String, ByRef sTenantName As String, ByVal bIncludeTenant As Boolean, ByRef theScheduleGrid(,) As String)
 
 
-        Dim bHavePastTense As Boolean = True
-        Dim bFillGrid As Boolean = True
-
         Dim sSQL As String
         Dim thisUserCard As UserCard_Info
-        Dim iStartHour As Integer
 
         Dim dbConf As New System.Data.OleDb.OleDbConnection
         Dim dbAdapter As System.Data.OleDb.OleDbDataAdapter = Nothing
@@ -704,7 +688,6 @@ Public Class Print_User_Card_Header
 
                 Dim sCurrState As String = BILLABLE_SYMBOL
                 Dim iCurrState As Short = COL_12AM
-                Dim iNumScheds As Integer = 0
 
                 ReDim thisUserCard.sDays(8)
                 ReDim thisUserCard.sDescription(8)
@@ -833,13 +816,11 @@ Public Class Print_User_Card_Header
                 'the rows for each day of the week into a single description
                 Dim bDayDone(8) As Boolean
                 Dim sTimes As String = ""
-                Dim sSchedDescription As String = ""
                 Dim iNumWeeklyScheds As Integer = 0
 
                 For iDays = 1 To 8
                     If Not bDayDone(iDays) Then
                         sTimes = ""
-                        sSchedDescription = ""
 
                         buildTimeString(sTimes, thisUserCard.startTime1(iDays), thisUserCard.endTime1(iDays))
                         buildTimeString(sTimes, thisUserCard.startTime2(iDays), thisUserCard.endTime2(iDays))
@@ -929,7 +910,6 @@ Public Class Print_User_Card_Header
     ''' and 24 gives "12 am".
     ''' </summary>
     Public Function getTimeOfDay(ByVal iHour As Integer) As String
-        Dim sTemp As String = ""
         Dim iTemp As Integer
 
         iTemp = iHour Mod 24
@@ -1084,7 +1064,6 @@ Public Class Print_User_Card_Header
         Dim Sql As String
         Dim iHour As Integer
         Dim iDay As Integer
-        Dim iStartDay As Short
         Dim sScheduleState As String
         Dim iCol As Short
         Dim iCurrDay As Short
@@ -1121,8 +1100,6 @@ Public Class Print_User_Card_Header
             If dbTable.Rows.Count > 0 Then
 
                 'First process all the normal schedule rows
-                iStartDay = 0
-                Dim iHourOffset As Integer = 0
                 sScheduleState = UNOCC_PK
 
                 Dim i As Integer

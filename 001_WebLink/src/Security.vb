@@ -89,7 +89,6 @@ Module Security
         Dim cmd As System.Data.OleDb.OleDbCommand
         Dim sqlStr As String
         Dim tempSessionID As String = Utilities.CreatePrimaryKey(_TBL_WEB_SESSIONS)
-        Dim tempTime As DateTime = DateTime.Now
 
         createUserSession = ""
 

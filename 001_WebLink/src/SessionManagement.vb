@@ -25,8 +25,6 @@ Public Class SessionManagement
         Dim ParamString As String
         Dim ValueString As String
 
-        theCollection = New System.Collections.Specialized.NameValueCollection
-
         ParamString = ""
         ValueString = ""
 
@@ -59,7 +57,7 @@ Public Class SessionManagement
                 thisCommand = New OleDbCommand("DELETE FROM tbl_WebSessions WHERE fPK = ?")
                 ' Appending "" turns a missing session value into an empty string before it is
                 ' passed as the key.
-                thisCommand.Parameters.AddWithValue("?", CStr(theSession("SessionID") & ""))
+                thisCommand.Parameters.AddWithValue("?", theSession("SessionID") & "")
                 thisCommand.Connection = thisConn
                 thisCommand.ExecuteNonQuery()
 

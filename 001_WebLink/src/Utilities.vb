@@ -446,7 +446,7 @@ Module Utilities
                 Tenant_DR = Nothing
             Next
 
-            getTenantsUsingSchedule = sCreateTenantList.ToString
+            getTenantsUsingSchedule = sCreateTenantList
         End If
         thisDBconn.Close()
         thisDBconn.Dispose()
@@ -549,7 +549,7 @@ Module Utilities
 
                 ' The "0.##" format drops trailing zeros: 12.50 shows as "12.5" and 12 shows as
                 ' "12".
-                Dim lItem As New System.Web.UI.WebControls.ListItem(CType(Rates_DR.Item("RateName") & " = $" & Format(Rates_DR.Item("fRate"), "0.##") & " $/hour for " & Rates_DR.Item("TypeName") & "", String), CType(Rates_DR.Item("RatePK"), String))
+                Dim lItem As New System.Web.UI.WebControls.ListItem(Rates_DR.Item("RateName") & " = $" & Format(Rates_DR.Item("fRate"), "0.##") & " $/hour for " & Rates_DR.Item("TypeName"), CType(Rates_DR.Item("RatePK"), String))
 
                 thisDropList.Items.Add(lItem)
                 ReDim Preserve thisRatesArray(iRowItem)
@@ -577,8 +577,6 @@ Module Utilities
     ''' </summary>
     Friend Sub fillZoneRatesCombo(ByRef droplistZones As System.Web.UI.WebControls.DropDownList, ByRef aryZoneRates() As ZoneRate, ByVal formDB_Connection As OleDb.OleDbConnection, _
                                     ByVal sMatchPK As String, ByRef iMatchRow As Integer)
-        Dim iRowItem As Short = 0
-
         Dim DT As DataTable
         Dim DR As DataRow
         Dim DS As DataSet
@@ -604,8 +602,6 @@ Module Utilities
 
         If DT.Rows.Count > 0 Then
             For iRow As Integer = 0 To DT.Rows.Count - 1
-                iRowItem += 1
-
                 thisZoneRate = Nothing
                 DR = DT.Rows(iRow)
 
@@ -747,9 +743,7 @@ Module Utilities
             ReDim Preserve sErrMsg(sErrMsg.Length)
         End If
 
-        Dim sShortLen As Short = CShort(sErrMsg.Length - 1)
-
-        sErrMsg(sShortLen) = sNewError
+        sErrMsg(sErrMsg.Length - 1) = sNewError
     End Sub
 
     ''' <summary>
@@ -994,7 +988,7 @@ Module Utilities
             myControl = curPage.FindControl(sControl)
         Else
             For Each sControlName As String In curPage.Request.Form.AllKeys
-                sControl = Convert.ToString(sControlName)
+                sControl = sControlName
                 ' An ImageButton posts its click coordinates as "name.x" and "name.y", so the
                 ' two-character suffix is stripped before lookup.
                 If (sControl.EndsWith(".x") Or sControl.EndsWith(".y")) Then
@@ -1044,7 +1038,6 @@ Module Utilities
     ''' </summary>
     Public Function getZoneData(ByRef MyConnection As System.Data.OleDb.OleDbConnection, ByVal thisPK As String, ByRef thisZoneNumber As Long, ByRef thisZoneName As String, ByRef thisZonePK As String, ByVal bShowZoneNumber As Boolean) As String
         Dim sZoneNumberString As String
-        Dim DBman As New DatabaseManager
         Dim sSQL As String
         Dim tempDataAdapter As OleDb.OleDbDataAdapter
         Dim tempDataSet As New DataSet 'Note the Type

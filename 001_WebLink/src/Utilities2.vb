@@ -362,9 +362,6 @@ Public Class Utilities2
     '   R           .   E        . . R/LATER 
     '==========================================================================
     Public Function wasLateStart(ByVal executeDate As DateTime, ByVal executeTime As DateTime, ByVal reqDate As DateTime, ByRef reqTime As DateTime, ByRef bUseAdjustedTime As Boolean, ByVal dtConfirmDate As DateTime, ByVal dtConfirmTime As DateTime, ByVal IgnoreConfirmTime As Boolean) As Boolean
-        Dim executeMins As Double
-        Dim reqMins As Double
-        Dim dayEndMins As Double = 24 * MINUTES_PER_HOUR
 
         wasLateStart = False
         ' The ByRef flag is reset here so a caller's earlier value never carries into this result.

@@ -29,7 +29,6 @@ Partial Class mConfirm_Delete
                 Response.Redirect("mEngineering_Overview.aspx?sess=" & Session("SessionID"), False)
                 Exit Sub
             End If
-            Dim mIdx As Short = -1
             ' Only "Holiday" is handled; any other ConfirmType leaves the labels and text boxes
             ' unset.
             Select Case Session("ConfirmType")
@@ -40,7 +39,6 @@ Partial Class mConfirm_Delete
                     txtName.Text = Session.Item("ArrayHolidays")(Session.Item("EditHolidayIndex")).sDescription
                     txtSecond.Text = Session.Item("ArrayHolidays")(Session.Item("EditHolidayIndex")).dDate
                     lblConfirm.Text = "Confirm deletion of holiday " & Chr(34) & txtName.Text & Chr(34) & " on " & txtSecond.Text & "."
-                    lblConfirm.Visible = True
                     lblConfirm.Visible = True
             End Select
         Else

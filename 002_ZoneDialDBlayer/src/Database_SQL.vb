@@ -85,7 +85,6 @@ Public Class Database_SQL
             thisDataAdapter = New OleDbDataAdapter(thisSQL, thisConn)
             thisDataset = New DataSet
             thisDataAdapter.Fill(thisDataset)
-            Dim thisTable As New DataTable
             ret = thisDataset.Tables(0).Rows.Count > 0
         Catch ex As Exception
 
@@ -119,20 +118,9 @@ Public Class Database_SQL
         Dim thisTable As New DataTable
         Dim thisSQL As String
         Dim testBool As Boolean = False
-        Dim theSessionTimeout As DateTime
-        Dim thisCurrentTime As DateTime
-        Dim thisCurrentDate As DateTime
-        Dim todayAsDate As DateTime
 
 
         Try
-            thisCurrentTime = DateTime.Now
-
-            thisCurrentDate = thisCurrentTime
-
-            theSessionTimeout = DateAdd(DateInterval.Minute, -20, thisCurrentTime)
-            todayAsDate = DateAdd(DateInterval.Day, -1, thisCurrentDate)
-
             If bGenerateError Then
                 thisSQL = "SELECT * FROM tbl_XYZ WHERE rUser = '147B34831E8F4FA45850'"
             Else
@@ -516,7 +504,6 @@ Public Class Database_SQL
     End Function
 
     Public Function getHistory(ByRef thisDB_Connection As OleDbConnection, ByVal thisUserPK As String, ByVal thisUserKey As String) As Boolean
-        Dim thisDCLObj As New DatabaseManager
         Dim bSuccess As Boolean = False
 
 
@@ -526,8 +513,6 @@ Public Class Database_SQL
             sqlCmd2.ExecuteNonQuery()
         Catch ex As Exception
         End Try
-        Dim dCurrentTime As DateTime = DateTime.Now
-        Dim sCurrentTime As String = dCurrentTime.ToString("T")
         Dim thisPendSQL As String
         thisPendSQL = "SELECT fEndTime, fEndDate, fOPCTagName, TZ.fName AS ZoneName, TZ.fZoneNumber, fDeviceAddress, " _
                         & " fInstanceNumber, fTimeDuration, fDurationMinutes, fObjectCode, fAttribute," _
@@ -550,11 +535,9 @@ Public Class Database_SQL
     End Function
 
     Public Function getActiveRequests(ByRef thisDB_Connection As OleDbConnection, ByVal thisUserPK As String, ByVal thisUserKey As String) As Boolean
-        Dim thisDCLObj As New DatabaseManager
         Dim bSuccess As Boolean = False
         Dim thisPendSQL As String
         Dim dDate As String
-        Dim dTime As DateTime
         Dim sTime As String
 
         Try
@@ -565,8 +548,7 @@ Public Class Database_SQL
         End Try
 
         dDate = System.DateTime.Now.ToString("d", CultureInfo.InvariantCulture)
-        dTime = System.DateTime.Now
-        sTime = dTime.ToString("t", CultureInfo.InvariantCulture)
+        sTime = System.DateTime.Now.ToString("t", CultureInfo.InvariantCulture)
 
         thisPendSQL = "SELECT fEndTime, fEndDate, fOPCTagName, TZ.fName AS ZoneName, TZ.fZoneNumber, fDeviceAddress, " _
                         & " fInstanceNumber, fTimeDuration, fDurationMinutes, fObjectCode, fAttribute, fStartDate, fStartTime, " _
@@ -598,7 +580,6 @@ Public Class Database_SQL
     End Function
 
     Public Function getFailedRequests(ByRef thisDB_Connection As OleDbConnection, ByVal thisUserPK As String, ByVal thisUserKey As String) As Boolean
-        Dim thisDCLObj As New DatabaseManager
         Dim bSuccess As Boolean = False
         Dim thisPendSQL As String
         Dim dDate As String
@@ -645,13 +626,11 @@ Public Class Database_SQL
     End Function
 
     Public Function getRemainingTime(ByRef MyConnection As OleDbConnection, ByVal thisRequestPK As String, ByRef remMinutes As Integer, ByRef remHours As Integer, ByRef zoneDescription As String, ByRef elapsedMinutes As Integer) As Boolean
-        Dim dclObj As New DatabaseManager
         getRemainingTime = False
         Dim thisDataset As New DataSet
         Dim sSQL As String
         Dim sZoneName As String = ""
         Dim sZonePK As String = ""
-        getRemainingTime = False
         Dim thisEndTime As DateTime
         Dim thisEndDate As DateTime
         Dim thisStartTime As DateTime
@@ -699,7 +678,6 @@ Public Class Database_SQL
 
     Public Function getZoneData(ByRef MyConnection As OleDbConnection, ByVal thisPK As String, ByRef thisZoneNumber As Long, ByRef thisZoneName As String, ByRef thisZonePK As String) As String
 
-        Dim dclObj As New DatabaseManager
         getZoneData = ""
         Dim thisDataset As New DataSet
         Dim sSQL As String
@@ -732,8 +710,6 @@ Public Class Database_SQL
                             ByVal thisUserPK As String, Optional ByVal thisType As Integer = 0) As Boolean
         Dim thisSQL As String
         Dim bSuccess As Boolean = False
-        Dim thisSQLEndDate As DateTime
-        Dim thisSQLEndTime As DateTime
         Dim thisEndTimeAsString As String
         Dim thisEndDateAsString As String
         NewOverridePK = myDBmanager.CreatePrimaryKey(Database_SQL.TBL_EXECUTED_OVERRIDES)
@@ -742,9 +718,6 @@ Public Class Database_SQL
         Dim dCurrentDate As String = "#" & System.DateTime.Now.ToString("d", CultureInfo.InvariantCulture) & "#"
         Dim dCompleteTime As DateTime = DateAdd(DateInterval.Hour, thisRequestHours, thisStartDateTime)
         dCompleteTime = DateAdd(DateInterval.Minute, thisRequestMinutes, dCompleteTime)
-
-        thisSQLEndTime = dCompleteTime.ToString("T")
-        thisSQLEndDate = dCompleteTime.ToString("d")
 
         Dim sqlCmd2 As New OleDbCommand("UPDATE tbl_Activity_Audit SET rZone = '" & Replace(thisZonePK, "'", "''") & "', " _
                                         & "fCallEndTime = #" & System.DateTime.Now.ToString("t", CultureInfo.InvariantCulture) & "#, fCallEndDate = #" & System.DateTime.Now.ToString("d", CultureInfo.InvariantCulture) & "#, " _
@@ -758,9 +731,8 @@ Public Class Database_SQL
         sqlCmd2.Connection = thisConn
         sqlCmd2.ExecuteNonQuery()
 
-        Dim thisEndDateTime = dCompleteTime
-        thisEndTimeAsString = "#" & thisEndDateTime.ToString("T", CultureInfo.InvariantCulture) & "#"
-        thisEndDateAsString = "#" & thisEndDateTime.ToString("d", CultureInfo.InvariantCulture) & "#"
+        thisEndTimeAsString = "#" & dCompleteTime.ToString("T", CultureInfo.InvariantCulture) & "#"
+        thisEndDateAsString = "#" & dCompleteTime.ToString("d", CultureInfo.InvariantCulture) & "#"
 
         thisSQL = "INSERT INTO tbl_Executed_Overrides" _
                 & "(fPK, rActivity, rZone, fStartTime, " _
