@@ -1,12 +1,12 @@
 #!/usr/bin/env bash
 # Serves the web pages on 127.0.0.1: Mono's FastCGI server behind nginx. Builds first, and makes
-# the database from 002_ZoneDialDBlayer/src/ZoneDial.sql when it is missing.
-# Settings (environment, with defaults): PORT (8080), FASTCGI_PORT (9000), WEB_ROOT (001_WebLink/src),
+# the database from ZoneDial_DB_layer/src/ZoneDial.sql when it is missing.
+# Settings (environment, with defaults): PORT (8080), FASTCGI_PORT (9000), WEB_ROOT (WebLink/src),
 # RUN_DIR (.run: logs, nginx files, database), ZONEDIAL_DB (RUN_DIR/ZoneDial.db),
 # CUSTOM_INVOICE_FILE (RUN_DIR/custom_invoice.txt).
 set -eu
 top=$(cd "$(dirname "$0")" && pwd)
-web_root=${WEB_ROOT:-$top/001_WebLink/src}
+web_root=${WEB_ROOT:-$top/WebLink/src}
 port=${PORT:-8080}
 fastcgi_port=${FASTCGI_PORT:-9000}
 run_dir=${RUN_DIR:-$top/.run}
@@ -14,8 +14,8 @@ mkdir -p "$run_dir/tmp"
 export ZONEDIAL_DB=${ZONEDIAL_DB:-$run_dir/ZoneDial.db}
 export CUSTOM_INVOICE_FILE=${CUSTOM_INVOICE_FILE:-$run_dir/custom_invoice.txt}
 
-dotnet build "$top/001_WebLink/src/WebLink.vbproj" -nologo -v q >"$run_dir/build.log" || { cat "$run_dir/build.log"; exit 1; }
-[ -f "$ZONEDIAL_DB" ] || sqlite3 "$ZONEDIAL_DB" < "$top/002_ZoneDialDBlayer/src/ZoneDial.sql"
+dotnet build "$top/WebLink/src/WebLink.vbproj" -nologo -v q >"$run_dir/build.log" || { cat "$run_dir/build.log"; exit 1; }
+[ -f "$ZONEDIAL_DB" ] || sqlite3 "$ZONEDIAL_DB" < "$top/ZoneDial_DB_layer/src/ZoneDial.sql"
 
 cat > "$run_dir/nginx.conf" <<CONF
 daemon off;

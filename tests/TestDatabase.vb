@@ -11,7 +11,7 @@ Public Class TestDatabase
     Public Sub New(Optional ByVal sPath As String = Nothing)
         Path = If(sPath, IO.Path.Combine(IO.Path.GetTempPath(), "zonedial-test-" & Guid.NewGuid.ToString("N") & ".db"))
         If IO.File.Exists(Path) Then IO.File.Delete(Path)
-        Exec(IO.File.ReadAllText(IO.Path.Combine(RepoRoot, "002_ZoneDialDBlayer", "src", "ZoneDial.sql")))
+        Exec(IO.File.ReadAllText(IO.Path.Combine(RepoRoot, "ZoneDial_DB_layer", "src", "ZoneDial.sql")))
         Environment.SetEnvironmentVariable("ZONEDIAL_DB", Path)
     End Sub
 

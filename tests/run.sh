@@ -11,8 +11,8 @@ dotnet build "$top/tests/Seed/WebLink.Seed.vbproj" -nologo -v q
 
 web=$work/web
 mkdir -p "$web/bin"
-cp -r "$top/001_WebLink/src/"*.aspx "$top/001_WebLink/src/Web.config" "$top/001_WebLink/src/img" "$top/tests/Seed/Seed.aspx" "$web/"
-cp "$top/001_WebLink/src/bin/"*.dll "$top/tests/Seed/bin/WebLink.Seed.dll" "$web/bin/"
+cp -r "$top/WebLink/src/"*.aspx "$top/WebLink/src/Web.config" "$top/WebLink/src/img" "$top/tests/Seed/Seed.aspx" "$web/"
+cp "$top/WebLink/src/bin/"*.dll "$top/tests/Seed/bin/WebLink.Seed.dll" "$web/bin/"
 export WEB_ZONEDIAL_DB=$work/web.db CUSTOM_INVOICE_FILE=$work/custom_invoice.txt
 export TEST_WEB_URL=http://127.0.0.1:${TEST_PORT:-8181}/
 WEB_ROOT=$web RUN_DIR=$work/run PORT=${TEST_PORT:-8181} FASTCGI_PORT=${TEST_FASTCGI_PORT:-9191} ZONEDIAL_DB=$WEB_ZONEDIAL_DB \
